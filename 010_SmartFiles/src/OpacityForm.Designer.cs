@@ -1,0 +1,168 @@
+using System;
+using System.ComponentModel;
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace SmartFiles
+{
+  public class OpacityForm : Form
+  {
+    private IContainer components = (IContainer) null;
+    private TrackBar trackBarOpacity;
+    private Button button1;
+    private Panel panelImage;
+    private Label label1;
+    private Point _mouseOffset;
+    private bool _isMouseDown;
+
+    protected override void Dispose(bool disposing)
+    {
+      if (disposing && this.components != null)
+      {
+        this.components.Dispose();
+      }
+      base.Dispose(disposing);
+    }
+
+    private void InitializeComponent()
+    {
+      ComponentResourceManager componentResourceManager = new ComponentResourceManager(typeof (OpacityForm));
+      this.trackBarOpacity = new TrackBar();
+      this.button1 = new Button();
+      this.panelImage = new Panel();
+      this.label1 = new Label();
+      this.trackBarOpacity.BeginInit();
+      this.panelImage.SuspendLayout();
+      this.SuspendLayout();
+      this.trackBarOpacity.BackColor = Color.PowderBlue;
+      this.trackBarOpacity.Location = new Point(32, 59);
+      this.trackBarOpacity.Maximum = 100;
+      this.trackBarOpacity.Minimum = 30;
+      this.trackBarOpacity.Name = "trackBarOpacity";
+      this.trackBarOpacity.Size = new Size(297, 45);
+      this.trackBarOpacity.TabIndex = 0;
+      this.trackBarOpacity.TickFrequency = 5;
+      this.trackBarOpacity.TickStyle = TickStyle.TopLeft;
+      this.trackBarOpacity.Value = 100;
+      this.trackBarOpacity.ValueChanged += new EventHandler(this.trackBarOpacity_ValueChanged);
+      this.button1.Location = new Point(124, 110);
+      this.button1.Name = "button1";
+      this.button1.Size = new Size(126, 23);
+      this.button1.TabIndex = 1;
+      this.button1.Text = "Anwenden";
+      this.button1.UseVisualStyleBackColor = true;
+      this.button1.Click += new EventHandler(this.button1_Click);
+      this.panelImage.BackColor = Color.Transparent;
+      this.panelImage.BackgroundImage = (Image) Properties.Resources.TransparencyFormBackground;
+      this.panelImage.BackgroundImageLayout = ImageLayout.None;
+      this.panelImage.Controls.Add((Control) this.trackBarOpacity);
+      this.panelImage.Controls.Add((Control) this.label1);
+      this.panelImage.Controls.Add((Control) this.button1);
+      this.panelImage.Dock = DockStyle.Fill;
+      this.panelImage.Location = new Point(0, 0);
+      this.panelImage.Name = "panelImage";
+      this.panelImage.Size = new Size(367, 167);
+      this.panelImage.TabIndex = 2;
+      this.panelImage.MouseDown += new MouseEventHandler(this.panelImage_MouseDown);
+      this.panelImage.MouseMove += new MouseEventHandler(this.panelImage_MouseMove);
+      this.panelImage.MouseUp += new MouseEventHandler(this.panelImage_MouseUp);
+      this.label1.AutoSize = true;
+      this.label1.Location = new Point(29, 32);
+      this.label1.Name = "label1";
+      this.label1.Size = new Size(309, 13);
+      this.label1.TabIndex = 2;
+      this.label1.Text = "Bewegen sie den Schieberegler um die Transparenz zu ändern! ";
+      this.AutoScaleDimensions = new SizeF(6f, 13f);
+      this.AutoScaleMode = AutoScaleMode.Font;
+      this.BackColor = Color.Maroon;
+      this.BackgroundImageLayout = ImageLayout.Stretch;
+      this.ClientSize = new Size(367, 167);
+      this.Controls.Add((Control) this.panelImage);
+      this.DoubleBuffered = true;
+      this.FormBorderStyle = FormBorderStyle.None;
+      this.Icon = (Icon) componentResourceManager.GetObject("$this.Icon");
+      this.Name = "OpacityForm";
+      this.StartPosition = FormStartPosition.CenterScreen;
+      this.Text = "OpacityForm";
+      this.TopMost = true;
+      this.TransparencyKey = Color.Maroon;
+      this.trackBarOpacity.EndInit();
+      this.panelImage.ResumeLayout(false);
+      this.panelImage.PerformLayout();
+      this.ResumeLayout(false);
+    }
+
+    public OpacityForm(double opacity)
+    {
+      this.InitializeComponent();
+      this.Opacity = opacity;
+      this.trackBarOpacity.Value = Convert.ToInt32(opacity * 100.0);
+    }
+
+    public Point MouseOffset
+    {
+      get
+      {
+        return this._mouseOffset;
+      }
+      set
+      {
+        this._mouseOffset = value;
+      }
+    }
+
+    public bool IsMouseDown
+    {
+      get
+      {
+        return this._isMouseDown;
+      }
+      set
+      {
+        this._isMouseDown = value;
+      }
+    }
+
+    private void panelImage_MouseDown(object sender, MouseEventArgs e)
+    {
+      Cursor.Current = Cursors.SizeAll;
+      if (e.Button == MouseButtons.Left)
+      {
+        int x = -e.X - SystemInformation.FrameBorderSize.Width;
+        int y = -e.Y - SystemInformation.FrameBorderSize.Height;
+        this._mouseOffset = new Point(x, y);
+        this._isMouseDown = true;
+      }
+    }
+
+    private void panelImage_MouseMove(object sender, MouseEventArgs e)
+    {
+      if (this._isMouseDown)
+      {
+        Point mousePosition = MousePosition;
+        mousePosition.Offset(this._mouseOffset.X, this._mouseOffset.Y);
+        this.Location = mousePosition;
+      }
+    }
+
+    private void panelImage_MouseUp(object sender, MouseEventArgs e)
+    {
+      Cursor.Current = Cursors.AppStarting;
+      if (e.Button == MouseButtons.Left)
+      {
+        this._isMouseDown = false;
+      }
+    }
+
+    private void trackBarOpacity_ValueChanged(object sender, EventArgs e)
+    {
+      double num = (double) this.trackBarOpacity.Value;
+      this.Opacity = num / 100.0;
+    }
+
+    private void button1_Click(object sender, EventArgs e)
+    {
+      this.DialogResult = DialogResult.OK;
+    }
+  }
+}
