@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using Solrivex.Common;
 using Solrivex.IO;
+using Path = System.IO.Path;
 
 namespace SmartFilesCommon
 {

@@ -5,6 +5,7 @@ using System.IO;
 using Solrivex.Common;
 using Solrivex.IO;
 using System.Collections.Generic;
+using Path = System.IO.Path;
 
 namespace SmartFilesCommon
 {

@@ -5,6 +5,7 @@ using Solrivex.Common;
 using Solrivex.IO;
 using Microsoft.VisualBasic.Logging;
 using Solrivex.ExceptionHandling;
+using Path = System.IO.Path;
 
 namespace SmartFilesCommon
 {
