@@ -11,6 +11,8 @@ using System.Diagnostics;
 using SmartFilesAccess;
 using File = SmartFilesCommon.File;
 using Directory = Solrivex.IO.Directory;
+using Path = System.IO.Path;
+using FileInfo = System.IO.FileInfo;
 
 namespace SmartFiles
 {

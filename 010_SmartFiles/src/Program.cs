@@ -12,6 +12,8 @@ using SmartFiles.Properties;
 using System.Diagnostics;
 using Solrivex.ExceptionHandling;
 using Solrivex.Security;
+using Path = System.IO.Path;
+using FileInfo = System.IO.FileInfo;
 
 namespace SmartFiles
 {
@@ -83,12 +85,14 @@ namespace SmartFiles
                         }
                         else
                         {
-                            // Every argument that is not a switch is appended with a leading
-                            // space, so a path split at spaces is joined again. For example,
-                            // "C:\My" and "Docs\a.docx" become " C:\My Docs\a.docx".
+                            // Every argument that is not a switch is appended after a space, so a
+                            // path split at spaces is joined again; the leading space is trimmed
+                            // after the loop. For example, "C:\My" and "Docs\a.docx" become
+                            // "C:\My Docs\a.docx".
                             inputFileName += " " + value;
                         }
                     }
+                    inputFileName = inputFileName.TrimStart();
                     #endregion
 
                     CopySettingsIfNecessary(config.SmartFilesSettingsFile);
@@ -248,8 +252,6 @@ namespace SmartFiles
             GKZInstallForm gkzForm = new GKZInstallForm();
             gkzForm.ShowDialog();
 
-            config.ApplicationDownloadPath = config.ApplicationDownloadPath.Replace("%#ROOTDRIVE#%", gkzForm.RootDrive);
-
             if (config.ApplicationDownloadPath.Contains("%#ROOTDRIVE#%"))
             {
                 config.ApplicationDownloadPath = config.ApplicationDownloadPath.Replace("%#ROOTDRIVE#%", gkzForm.RootDrive);
@@ -372,7 +374,7 @@ namespace SmartFiles
         /// <summary>
         /// Lädt die Programmkonfiguration aus dem lib-Verzeichnis.
         /// </summary>
-        private static SmartFilesConfiguration LoadConfiguration()
+        internal static SmartFilesConfiguration LoadConfiguration()
         {
             string configFile = Path.Combine(Application.StartupPath, "lib\\SmartFilesConfiguration.xml");
             string errorMessage = string.Format("Fehler beim Laden der Konfigurationsdatei '{0}'!", configFile);
