@@ -304,7 +304,7 @@ namespace SmartFiles
 		private string GetSourceFilePath(string _xmlSourcePath)
         {
             System.Uri configUri = new System.Uri(_succeedConfigDownloadUri);
-            string path = configUri.Scheme + "://" + configUri.Host;
+            string path = configUri.Scheme + "://" + configUri.Authority;
             int seg;
             for (seg = 0; seg < configUri.Segments.Length - 1; seg++)
             {
