@@ -212,7 +212,8 @@ namespace SmartFiles {
         /// called from another thread.
         /// </summary>
         public void SetVisible( bool visible ) {
-            if ( InvokeRequired ) {
+            // Once the dialog has ended, its handle may be gone: Mono then refuses BeginInvoke.
+            if ( InvokeRequired && IsHandleCreated ) {
                 var d = new myDelegateSetVisibleChangeForm( onUpdateSetVisible );
                 object[] param = { visible };
                 BeginInvoke( d, param );

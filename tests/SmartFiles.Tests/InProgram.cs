@@ -23,7 +23,7 @@ namespace SmartFiles.Tests
 		public static string Folder { get { return Application.StartupPath; } }
 
 		/// <summary>Parent: runs the static method 'body' of the calling test class in a new program folder.</summary>
-		public static string Run(Type test, string body, Action<Process> whileRunning = null, int seconds = 90)
+		public static string Run(Type test, string body, Action<Process> whileRunning = null, int seconds = 40)
 		{
 			string folder = Path.Combine(Path.GetTempPath(), "smartfiles-" + Guid.NewGuid().ToString("N"));
 			string here = AppDomain.CurrentDomain.BaseDirectory;

@@ -41,17 +41,38 @@ namespace SmartFiles.Tests
 						{
 							Seen.Add(form.Name + "|" + form.Text + "|" + Message(form));
 							Console.WriteLine("FORM " + Seen[Seen.Count - 1]);
+							TextBox details = Find<TextBox>(form, "textBoxDetails");
+							if (details != null)
+								Console.Error.WriteLine(details.Text);
 						}
 						return _handler(form);
 					};
-					if (form.InvokeRequired ? (bool)form.Invoke(act) : act())
+					try
+					{
+						if (form.InvokeRequired ? (bool)form.Invoke(act) : act())
+							_done.Add(form);
+					}
+					catch (Exception ex)
+					{
+						// A failed check closes the form, so the program goes on to its end.
+						_error = _error ?? ex;
 						_done.Add(form);
+						form.BeginInvoke(new Action(form.Close));
+					}
 				}
 			};
 			_timer.Start();
 		}
 
-		public void Dispose() { _timer.Dispose(); }
+		private Exception _error;
+
+		/// <summary>Stops; a check that failed in a handler fails here.</summary>
+		public void Dispose()
+		{
+			_timer.Dispose();
+			if (_error != null)
+				throw new Exception("Fehler beim Bedienen: " + _error.Message, _error);
+		}
 
 		/// <summary>The text of a message box, or of the ExceptionForm's message label.</summary>
 		public static string Message(Form form)
@@ -84,6 +105,32 @@ namespace SmartFiles.Tests
 		public static void Click(Form form, string button)
 		{
 			Find<Button>(form, button).PerformClick();
+		}
+
+		/// <summary>Clicks once the handler has returned: for a button that opens a dialog of its own.</summary>
+		public static void Press(Form form, string button)
+		{
+			form.BeginInvoke(new Action(() => Click(form, button)));
+		}
+
+		/// <summary>Answers a file dialog (Mono's own form) with the file name.</summary>
+		public static bool SaveAs(Form dialog, string file)
+		{
+			if (dialog.GetType().FullName != "System.Windows.Forms.CommonDialog+DialogForm")
+				return false;
+			All(dialog).OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown && c.GetType() == typeof(ComboBox)).Text = file;
+			All(dialog).OfType<Button>().First(b => b.Text == "Save").PerformClick();
+			return true;
+		}
+
+		public static IEnumerable<Control> All(Control root)
+		{
+			foreach (Control control in root.Controls)
+			{
+				yield return control;
+				foreach (Control inner in All(control))
+					yield return inner;
+			}
 		}
 
 		/// <summary>Closes the form with the answer, as the button of that answer does.</summary>
