@@ -47,8 +47,8 @@ namespace SmartFiles.Tests
 			}
 
 			SmartFilesConfiguration config = SmartFilesConfiguration.LoadFromXml(Path.Combine(InProgram.Folder, @"lib\SmartFilesConfiguration.xml"));
-			Assert.Equal(root + @"\SmartFiles\Settings.smart", config.SmartFilesSettingsFile);
-			Assert.Equal(root + @"\tmp\SmartFiles\download", config.ApplicationDownloadPath);
+			Assert.Equal(root + "/SmartFiles/Settings.smart", config.SmartFilesSettingsFile);
+			Assert.Equal(root + "/tmp/SmartFiles/download", config.ApplicationDownloadPath);
 			Assert.Equal("http://localhost/SmartFiles/SmartFilesDocumentConfiguration.zip", config.ListDocumentConfigurationUris[0].Uri);
 			SmartFilesSettings settings = SmartFilesSettings.LoadFromXML(config.SmartFilesSettingsFile);
 			Assert.Equal(54321, settings.GKZ);
