@@ -40,7 +40,7 @@ namespace SmartFiles.Tests
 						if (_seen.Add(form))
 						{
 							Seen.Add(form.Name + "|" + form.Text + "|" + Message(form));
-							Console.WriteLine("FORM " + Seen[Seen.Count - 1]);
+							Console.Error.WriteLine("FORM " + Seen[Seen.Count - 1]);
 							TextBox details = Find<TextBox>(form, "textBoxDetails");
 							if (details != null)
 								Console.Error.WriteLine(details.Text);
