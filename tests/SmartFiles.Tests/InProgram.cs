@@ -22,8 +22,12 @@ namespace SmartFiles.Tests
 		/// <summary>The program folder of the running body.</summary>
 		public static string Folder { get { return Application.StartupPath; } }
 
-		/// <summary>Parent: runs the static method 'body' of the calling test class in a new program folder.</summary>
-		public static string Run(Type test, string body, Action<Process> whileRunning = null, int seconds = 40)
+		/// <summary>
+		/// Parent: runs the static method 'body' of the calling test class in a new program folder.
+		/// With 'killed', the body is to end by the program killing its own process; 'killed' then
+		/// gets the folder, before the output is read.
+		/// </summary>
+		public static string Run(Type test, string body, Action<string> killed = null, int seconds = 40)
 		{
 			string folder = Path.Combine(Path.GetTempPath(), "smartfiles-" + Guid.NewGuid().ToString("N"));
 			string here = AppDomain.CurrentDomain.BaseDirectory;
@@ -43,16 +47,23 @@ namespace SmartFiles.Tests
 			{
 				System.Threading.Tasks.Task<string> error = process.StandardError.ReadToEndAsync();
 				System.Threading.Tasks.Task<string> output = process.StandardOutput.ReadToEndAsync();
-				if (whileRunning != null)
-					whileRunning(process);
 				if (!process.WaitForExit(seconds * 1000))
 				{
 					process.Kill();
 					process.WaitForExit();
 					Assert.Fail("Zeit überschritten:\n" + output.Result + error.Result);
 				}
-				Assert.True(process.ExitCode == 0, "Der Test im Programm ist gescheitert:\n" + output.Result + error.Result);
-				return output.Result;
+				if (killed != null)
+				{
+					killed(folder);
+					Assert.True(process.ExitCode != 0 && process.ExitCode != 1, "Das Programm hat sich nicht beendet:\n" + output.Result + error.Result);
+				}
+				else
+					Assert.True(process.ExitCode == 0, "Der Test im Programm ist gescheitert:\n" + output.Result + error.Result);
+				string result = output.Result;
+				try { Directory.Delete(folder, true); }
+				catch (IOException) { }
+				return result;
 			}
 		}
 

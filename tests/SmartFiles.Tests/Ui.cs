@@ -14,33 +14,43 @@ using File = System.IO.File;
 namespace SmartFiles.Tests
 {
 	/// <summary>
-	/// Acts on the program's windows as a user would: every 200 ms each open form that is not done yet
-	/// is handed to the handler (on the form's own thread); a form is done once the handler returns true.
+	/// Acts on the program's windows as a user would: every 200 ms a thread of its own hands each open
+	/// form that is not done yet to the handler, on the form's own thread; a form is done once the
+	/// handler returns true. A handler that opens a dialog uses Press, so it returns at once.
 	/// </summary>
 	public sealed class Ui : IDisposable
 	{
-		private readonly System.Windows.Forms.Timer _timer = new System.Windows.Forms.Timer { Interval = 200 };
+		private readonly Thread _thread;
+		private volatile bool _stop;
 		private readonly HashSet<Form> _done = new HashSet<Form>();
 		private readonly Func<Form, bool> _handler;
 		/// <summary>Each form as first seen: "Name|Text|message".</summary>
 		public readonly List<string> Seen = new List<string>();
 		private readonly HashSet<Form> _seen = new HashSet<Form>();
+		private Exception _error;
 
 		public Ui(Func<Form, bool> handler)
 		{
 			_handler = handler;
-			_timer.Tick += delegate
+			_thread = new Thread(Watch) { IsBackground = true };
+			_thread.Start();
+		}
+
+		private void Watch()
+		{
+			while (!_stop)
 			{
-				foreach (Form form in Application.OpenForms.Cast<Form>().ToList())
+				Thread.Sleep(200);
+				foreach (Form form in Application.OpenForms.Cast<Form>().ToArray())
 				{
-					if (_done.Contains(form) || !form.Visible)
+					if (_stop || _done.Contains(form) || !form.Visible || !form.IsHandleCreated)
 						continue;
 					Func<bool> act = delegate
 					{
 						if (_seen.Add(form))
 						{
-							Seen.Add(form.Name + "|" + form.Text + "|" + Message(form));
-							Console.Error.WriteLine("FORM " + Seen[Seen.Count - 1]);
+							lock (Seen) Seen.Add(form.Name + "|" + form.Text + "|" + Message(form));
+							Console.Error.WriteLine("FORM " + form.Name + "|" + form.Text + "|" + Message(form));
 							TextBox details = Find<TextBox>(form, "textBoxDetails");
 							if (details != null)
 								Console.Error.WriteLine(details.Text);
@@ -49,27 +59,26 @@ namespace SmartFiles.Tests
 					};
 					try
 					{
-						if (form.InvokeRequired ? (bool)form.Invoke(act) : act())
+						if ((bool)form.Invoke(act))
 							_done.Add(form);
 					}
 					catch (Exception ex)
 					{
 						// A failed check closes the form, so the program goes on to its end.
-						_error = _error ?? ex;
+						_error = _error ?? (ex is System.Reflection.TargetInvocationException ? ex.InnerException : ex);
 						_done.Add(form);
-						form.BeginInvoke(new Action(form.Close));
+						try { form.BeginInvoke(new Action(form.Close)); }
+						catch (Exception) { }
 					}
 				}
-			};
-			_timer.Start();
+			}
 		}
-
-		private Exception _error;
 
 		/// <summary>Stops; a check that failed in a handler fails here.</summary>
 		public void Dispose()
 		{
-			_timer.Dispose();
+			_stop = true;
+			_thread.Join();
 			if (_error != null)
 				throw new Exception("Fehler beim Bedienen: " + _error.Message, _error);
 		}
