@@ -61,5 +61,108 @@ namespace SmartFiles.Tests
 				}
 			}
 		}
+	
+		[Fact]
+		public void FinishAnimationShowsTheUserImageForItsTimeAndFallsBackToTheDefault() { InProgram.Run(GetType(), nameof(FinishAnimation)); }
+
+		static Size Animate(out long milliseconds)
+		{
+			Size shown = Size.Empty;
+			Stopwatch watch = Stopwatch.StartNew();
+			using (new Ui(form =>
+			{
+				if (form.Name != "SplashScreenFinishAnimation")
+					return false;
+				shown = Ui.Find<PictureBox>(form, "pictureBoxAnimation").Image.Size;
+				return true;
+			}))
+			{
+				typeof(Program).GetMethod("ShowFinishAnimation", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(new Program(), null);
+			}
+			milliseconds = watch.ElapsedMilliseconds;
+			return shown;
+		}
+
+		static void FinishAnimation()
+		{
+			using (Setup setup = new Setup())
+			{
+				string image = Path.Combine(setup.Root, "fertig.png");
+				using (Bitmap bitmap = new Bitmap(40, 30))
+					bitmap.Save(image, System.Drawing.Imaging.ImageFormat.Png);
+				setup.Settings.ShowDefaultAnimation = false;
+				setup.Settings.UserAnimationPath = image;
+				setup.Settings.UserAnimationTime = 300;
+				setup.Publish();
+				long milliseconds;
+
+				Assert.Equal(new Size(40, 30), Animate(out milliseconds));
+				Assert.InRange(milliseconds, 300, 3000);
+
+				setup.Settings.UserAnimationPath = Path.Combine(setup.Root, "kaputt.png");
+				File.WriteAllText(setup.Settings.UserAnimationPath, "kein Bild");
+				setup.Publish();
+
+				Assert.Equal(new Size(16, 16), Animate(out milliseconds));
+				Assert.InRange(milliseconds, 3500, 10000);
+				SmartFilesSettings saved = SmartFilesSettings.LoadFromXML(setup.SettingsFile);
+				Assert.True(saved.ShowDefaultAnimation);
+				Assert.Equal("", saved.UserAnimationPath);
+			}
+		}
+
+		[Fact]
+		public void ExecuteShowsTheOutlookCalendarFormAndDeletesTheCheckedGroups() { InProgram.Run(GetType(), nameof(OutlookCalendar)); }
+
+		static void Save(string subject, string billing)
+		{
+			Microsoft.Office.Interop.Outlook.AppointmentItem item = (Microsoft.Office.Interop.Outlook.AppointmentItem)new Microsoft.Office.Interop.Outlook.Application()
+				.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem);
+			item.Subject = subject;
+			item.BillingInformation = billing;
+			item.Save();
+		}
+
+		static void OutlookCalendar()
+		{
+			using (Setup setup = new Setup())
+			{
+				Save("Sitzung", "Wahl 2026 Bezirk 1");
+				Save("Frist", "Wahl 2026 Bezirk 2");
+				Save("Aushang", "Wahl 2026 Bezirk 1");
+				Save("Privat", null);
+				SmartFilesCommon.File file = new SmartFilesCommon.File("termine.xls", "");
+				file.Method = new MethodDef("CreateAnAppointment", "qry_termine") { FileToOpen = "SmartFilesOutlook.dll", Arguments = new List<string> { @"%#ROOTDRIVE#%\daten.mdb", "Wahl 2026" } };
+				DocumentInformation info = new DocumentInformation(new InputFile("termine.xls", ""), new List<SmartFilesCommon.File> { file });
+				ProgressScreen progress = new ProgressScreen(20, new string[0], ".xls", 1);
+
+				using (Ui ui = new Ui(form =>
+				{
+					if (form.Name != "OutlookCalendarForm")
+						return false;
+					ListView list = Ui.Find<ListView>(form, "listViewOutlookItems");
+					Assert.Equal("Neue Termine (Wahl 2026) einfügen", Ui.Find<CheckBox>(form, "checkBoxHinzufügen").Text);
+					Assert.Equal(new[] { "Wahl 2026 Bezirk 1", "Wahl 2026 Bezirk 2" }, list.Items.Cast<ListViewItem>().Select(i => i.Text).ToArray());
+					Ui.Find<CheckBox>(form, "checkBoxDelete").Checked = true;
+					Assert.True(list.Enabled && list.CheckBoxes);
+					list.Items[0].Checked = true;
+					// Adding runs CreateAnAppointment, which reads Access through OleDb: not on Mono.
+					Ui.Find<CheckBox>(form, "checkBoxHinzufügen").Checked = false;
+					Ui.Click(form, "buttonAusführen");
+					return true;
+				}))
+				{
+					Execute.DoWork(info, progress, setup.Settings);
+				}
+
+				Assert.Equal(new[] { "Frist", "Privat" }, new Microsoft.Office.Interop.Outlook.Application().Session
+					.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderCalendar).Items
+					.Cast<Microsoft.Office.Interop.Outlook.AppointmentItem>().Select(i => i.Subject).ToArray());
+				Assert.Equal("Verarbeitung abgeschlossen", Ui.Find<Label>(progress, "labelScreenText").Text);
+
+				file.Method.MethodName = "Gibtsnicht";
+				Assert.Contains("Die Methode 'Gibtsnicht' mit 3 Argument(en) gibt es", Assert.Throws<Solrivex.Common.SolrivexCommonException>(() => Execute.DoWork(info, progress, setup.Settings)).Message);
+			}
+		}
 	}
 }
