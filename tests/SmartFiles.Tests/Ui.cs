@@ -127,8 +127,12 @@ namespace SmartFiles.Tests
 		{
 			if (dialog.GetType().FullName != "System.Windows.Forms.CommonDialog+DialogForm")
 				return false;
+			Button save = All(dialog).OfType<Button>().First(b => b.Text == "Save");
+			// Focus leaves the name box first: Mono's caret there must not meet a paint of the
+			// progress window, which runs on a thread of its own.
+			save.Focus();
 			All(dialog).OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown && c.GetType() == typeof(ComboBox)).Text = file;
-			All(dialog).OfType<Button>().First(b => b.Text == "Save").PerformClick();
+			save.PerformClick();
 			return true;
 		}
 
