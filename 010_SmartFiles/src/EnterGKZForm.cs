@@ -118,7 +118,7 @@ namespace SmartFiles {
 
         private void buttonOK_Click( object sender, EventArgs e ) {
             int gkz;
-            if ( textBoxGKZ.Text.Length != 5 || !int.TryParse( textBoxGKZ.Text, out gkz ) || gkz <= 0 ) {
+            if ( !GKZInstallForm.TryParseGKZ( textBoxGKZ.Text, out gkz ) ) {
                 labelError.Visible = true;
                 return;
             }

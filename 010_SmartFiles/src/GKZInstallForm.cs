@@ -133,9 +133,16 @@ namespace SmartFiles {
             get { return _rootDrive; }
         }
 
+        /// <summary>
+        /// Eine GKZ ist eine positive Zahl mit genau fünf Stellen, wie Program sie beim Start prüft.
+        /// </summary>
+        internal static bool TryParseGKZ( string text, out int gkz ) {
+            return int.TryParse( text, out gkz ) && gkz > 0 && gkz.ToString().Length == 5;
+        }
+
         private void buttonOK_Click( object sender, EventArgs e ) {
             int gkz;
-            if ( textBoxGKZ.Text.Length != 5 || !int.TryParse( textBoxGKZ.Text, out gkz ) || gkz <= 0 ) {
+            if ( !TryParseGKZ( textBoxGKZ.Text, out gkz ) ) {
                 labelError.Text = "Die GKZ muss eine fünfstellige Zahl sein!";
                 labelError.Visible = true;
                 return;
