@@ -298,8 +298,9 @@ namespace SmartFiles
                                             MessageBoxButtons.YesNo,
                                             MessageBoxIcon.Question);
 
-      // Yes ends the whole application, not only this dialog.
-      if (result == DialogResult.Yes) Application.Exit();
+      // Yes ends the whole application, not only this dialog: Application.Exit would only close
+      // the windows, and the caller would show this dialog again.
+      if (result == DialogResult.Yes) Environment.Exit(0);
 
     }
 

@@ -139,6 +139,35 @@ namespace SmartFiles.Tests
 		}
 
 		[Fact]
+		public void CancelWithYesEndsTheProgramWithoutProcessing()
+		{
+			Assert.DoesNotContain("Word:", InProgram.Run(GetType(), nameof(CancelWithYes)));
+		}
+
+		static void CancelWithYes()
+		{
+			using (Setup setup = new Setup())
+			{
+				string input = TwoTemplates(setup);
+				// Any other form (an error box, the finish animation) is left open, so the program cannot end.
+				using (Ui ui = new Ui(form =>
+				{
+					if (Ui.IsMessageBox(form, "Sind Sie sicher, dass sie den Vorgang abbrechen möchten?"))
+						return Ui.Answer(form, DialogResult.Yes);
+					if (form.Name != "SelectFileForm")
+						return false;
+					Ui.Press(form, "buttonCancel");
+					return true;
+				}))
+				{
+					// Not Setup.Main: what the program prints must reach the parent even when it ends the process.
+					Program.Main(new[] { input });
+				}
+				throw new Exception("Main ist zurückgekehrt, statt das Programm zu beenden.");
+			}
+		}
+
+		[Fact]
 		public void ShowOffersEvenOneTemplateAndSavesTheInputAsCsv() { InProgram.Run(GetType(), nameof(SaveAsCsv)); }
 
 		static void SaveAsCsv()
