@@ -18,8 +18,7 @@ using FileInfo = System.IO.FileInfo;
 namespace SmartFiles
 {
     /// <summary>
-    /// This is the entry point. An instance only carries the progress and animation threads for one
-    /// run.
+    /// This is the entry point. An instance only carries the progress thread for one run.
     /// </summary>
     internal class Program
     {
@@ -30,7 +29,6 @@ namespace SmartFiles
         private static string inputFileName = "";
         private static bool showDialog = false;
 
-        private Thread _workerThread;
         private Thread th;
         #endregion
 
@@ -138,8 +136,6 @@ namespace SmartFiles
                                 sfMain.th = new Thread(new ParameterizedThreadStart(showProgressDialog));
                                 sfMain.th.Start(progressForm);
 
-                                sfMain._workerThread = new Thread(sfMain.ShowFinishAnimation);
-
                                 progressForm.UpdateProgressBar(new UpdateEvent("Konfiguration wird heruntergeladen..."));
 
                                 DocumentInformation workingDocInfos = fileDownloadManager.GetWorkingDocumentInformation(inputFileName, progressForm, showDialog, config, settings);
@@ -187,12 +183,12 @@ namespace SmartFiles
                         finally
                         {
                             // Progress is hidden in every case before any finish animation is
-                            // shown.
+                            // shown. The animation is shown once, on this thread, so its fallback
+                            // alone saves the settings.
                             progressForm.SetVisible(false);
 
                             if (createdCodeGroup)
                             {
-                                sfMain._workerThread.Start();
                                 sfMain.ShowFinishAnimation();
                             }
                         }

@@ -88,7 +88,7 @@ namespace SmartFiles.Tests
 				using (Ui ui = new Ui(form => form.Name == "SplashScreenFinishAnimation"))
 				{
 					output = Setup.Main(input);
-					Assert.Equal(2, ui.Seen.Count(s => s.StartsWith("SplashScreenFinishAnimation|")));
+					Assert.Single(ui.Seen, s => s.StartsWith("SplashScreenFinishAnimation|"));
 					Assert.DoesNotContain(ui.Seen, s => s.StartsWith("SelectFileForm|"));
 				}
 

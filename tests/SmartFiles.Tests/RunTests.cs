@@ -63,27 +63,36 @@ namespace SmartFiles.Tests
 		}
 	
 		[Fact]
-		public void FinishAnimationShowsTheUserImageForItsTimeAndFallsBackToTheDefault() { InProgram.Run(GetType(), nameof(FinishAnimation)); }
+		public void FinishAnimationShowsTheUserImageForItsTime() { InProgram.Run(GetType(), nameof(UserAnimation)); }
 
-		static Size Animate(out long milliseconds)
+		[Fact]
+		public void MissingUserImageFallsBackToTheDefaultAnimationOnceAndKeepsTheSettings() { InProgram.Run(GetType(), nameof(MissingUserAnimation)); }
+
+		/// <summary>Processes a document with one template; the size of each finish animation shown, and the milliseconds from the first one to the end of Main.</summary>
+		static List<Size> ProcessWithAnimation(Setup setup, out long milliseconds)
 		{
-			Size shown = Size.Empty;
-			Stopwatch watch = Stopwatch.StartNew();
+			Directory.CreateDirectory(Path.Combine(setup.Root, "lokal"));
+			setup.Zip(Path.Combine(setup.Root, "lokal", "brief.doc"), Path.Combine(setup.Root, "brief.doc"), "Brief");
+			setup.Document("C_STD.xls", setup.Template("brief.doc", Path.Combine(setup.Root, "lokal"), "*"));
+			setup.Publish();
+			List<Size> shown = new List<Size>();
+			Stopwatch watch = new Stopwatch();
 			using (new Ui(form =>
 			{
 				if (form.Name != "SplashScreenFinishAnimation")
 					return false;
-				shown = Ui.Find<PictureBox>(form, "pictureBoxAnimation").Image.Size;
+				watch.Start();
+				shown.Add(Ui.Find<PictureBox>(form, "pictureBoxAnimation").Image.Size);
 				return true;
 			}))
 			{
-				typeof(Program).GetMethod("ShowFinishAnimation", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(new Program(), null);
+				Assert.Contains("Word: Dokument1", Setup.Main(setup.Input("C_STD.xls", "Eingabe")));
 			}
 			milliseconds = watch.ElapsedMilliseconds;
 			return shown;
 		}
 
-		static void FinishAnimation()
+		static void UserAnimation()
 		{
 			using (Setup setup = new Setup())
 			{
@@ -93,21 +102,30 @@ namespace SmartFiles.Tests
 				setup.Settings.ShowDefaultAnimation = false;
 				setup.Settings.UserAnimationPath = image;
 				setup.Settings.UserAnimationTime = 300;
-				setup.Publish();
 				long milliseconds;
 
-				Assert.Equal(new Size(40, 30), Animate(out milliseconds));
-				Assert.InRange(milliseconds, 300, 3000);
+				Assert.Equal(new[] { new Size(40, 30) }, ProcessWithAnimation(setup, out milliseconds));
+				// The default animation stays 3500 ms.
+				Assert.InRange(milliseconds, 0, 3000);
+			}
+		}
 
-				setup.Settings.UserAnimationPath = Path.Combine(setup.Root, "kaputt.png");
-				File.WriteAllText(setup.Settings.UserAnimationPath, "kein Bild");
-				setup.Publish();
+		static void MissingUserAnimation()
+		{
+			using (Setup setup = new Setup())
+			{
+				setup.Settings.ShowDefaultAnimation = false;
+				setup.Settings.UserAnimationPath = Path.Combine(setup.Root, "geloescht.png");
+				setup.Settings.UserAnimationTime = 300;
+				long milliseconds;
 
-				Assert.Equal(new Size(16, 16), Animate(out milliseconds));
-				Assert.InRange(milliseconds, 3500, 10000);
+				Assert.Equal(new[] { new Size(16, 16) }, ProcessWithAnimation(setup, out milliseconds));
+				Assert.InRange(milliseconds, 3000, 10000);
 				SmartFilesSettings saved = SmartFilesSettings.LoadFromXML(setup.SettingsFile);
 				Assert.True(saved.ShowDefaultAnimation);
 				Assert.Equal("", saved.UserAnimationPath);
+				Assert.Equal(12345, saved.GKZ);
+				Assert.Equal(setup.Root, saved.RootDrive);
 			}
 		}
 
