@@ -111,11 +111,19 @@ namespace Solrivex.Common
 					{
 						try
 						{
-							// The number is parsed as decimal; a non-numeric code stops all
-							// decoding and leaves the rest as found.
+							// The number is parsed as decimal; a non-numeric code, or one that is no
+							// character, stops all decoding and leaves the rest as found.
 							strValue = strValue.Replace(String.Format("{0}{1}{2}", start, search, delimiter), Char.ConvertFromUtf32(Int32.Parse(search)));
 						}
 						catch (FormatException)
+						{
+							break;
+						}
+						catch (OverflowException)
+						{
+							break;
+						}
+						catch (ArgumentOutOfRangeException)
 						{
 							break;
 						}
@@ -176,7 +184,7 @@ namespace Solrivex.Common
 						}
 
 						Int32 firstEx = FindFirstBeginStringToken(out saiEx, exceptions, line.Substring(offset)) + offset;
-						Int32 firstCom = FindFirstBeginStringToken(out sai, comments, line);
+						Int32 firstCom = FindFirstBeginStringToken(out sai, comments, line, offset);
 						sai = null;
 
 						// If comment and exception were found, and it DOES really start with the exception
@@ -210,7 +218,7 @@ namespace Solrivex.Common
 								{
 									if (start == 0)
 									{
-										lines.Remove(line);
+										lines.RemoveAt(i);
 										start = end = -1;
 										i--;
 									}
@@ -222,9 +230,9 @@ namespace Solrivex.Common
 								}
 								else
 								{
-									// Searches from the line start, so a delimiter equal to or
-									// appearing before the start token can match too early.
-									end = line.IndexOf(sai.Delimiter);
+									// Searches after the start token, so a delimiter equal to it
+									// or standing before it is not taken for the end.
+									end = line.IndexOf(sai.Delimiter, start + sai.Start.Length);
 
 									if (end != -1)
 									{
@@ -256,7 +264,7 @@ namespace Solrivex.Common
 							else
 							{
 								// Lines wholly inside a multi-line comment are dropped.
-								lines.Remove(line);
+								lines.RemoveAt(i);
 								i--;
 							}
 						}

@@ -20,6 +20,8 @@ namespace Solrivex.Tests
 		{
 			Assert.Equal("ABCB", StringManipulator.DecodeHexCodes("A&#66;C&#66;"));
 			Assert.Equal("A&#x;&#66;", StringManipulator.DecodeHexCodes("A&#x;&#66;"));
+			Assert.Equal("A&#99999999999;", StringManipulator.DecodeHexCodes("A&#99999999999;"));
+			Assert.Equal("A&#1114112;", StringManipulator.DecodeHexCodes("A&#1114112;"));
 		}
 
 		[Fact]
@@ -29,9 +31,12 @@ namespace Solrivex.Tests
 				"// ganz weg",
 				"a = 1; // Rest",
 				"b = \"//\"; // Rest",
+				"x = \"//\" + \"//y\"; // Rest",
+				"",
 				"c /* kurz */ = 2;",
 				"d = 3; /* lang",
 				"mitten",
+				"",
 				"ende */ e = 4;"
 			};
 			List<StringAreaIdentifier> comments = new List<StringAreaIdentifier> {
@@ -40,7 +45,7 @@ namespace Solrivex.Tests
 
 			List<string> result = StringManipulator.RemoveComments(lines, comments, exceptions);
 
-			Assert.Equal(new[] { "a = 1; ", "b = \"//\"; ", "c  = 2;", "d = 3; ", " e = 4;" }, result.ToArray());
+			Assert.Equal(new[] { "a = 1; ", "b = \"//\"; ", "x = \"//\" + \"//y\"; ", "", "c  = 2;", "d = 3; ", " e = 4;" }, result.ToArray());
 		}
 
 		[Fact]
