@@ -212,13 +212,15 @@ namespace Solrivex.IO
         // A null argument or a missing source makes the copy silently do nothing.
         if (sourceDirectory != null && targetDirectory != null && System.IO.Directory.Exists(sourceDirectory))
         {
+          // Length of the source prefix with its separator, with or without a trailing one
+          int prefix = sourceDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar).Length + 1;
           // Alle Directories aus dem Source-Verzeichnis lesen und im Target Verzeichnis erstellen
           string[] directories = System.IO.Directory.GetDirectories(sourceDirectory, "*", SearchOption.AllDirectories);
           foreach (string directory in directories)
           {
-            // The source prefix plus its separator is cut off, e.g. "C:\a\b\c" under "C:\a"
-            // becomes "b\c"; this needs sourceDirectory without a trailing backslash.
-            string targetDir = System.IO.Path.Combine(targetDirectory, directory.Remove(0, sourceDirectory.Length + 1));
+            // The source prefix plus its separator is cut off, e.g. "C:\a\b\c" under "C:\a" or
+            // "C:\a\" becomes "b\c".
+            string targetDir = System.IO.Path.Combine(targetDirectory, directory.Remove(0, prefix));
             if (!System.IO.Directory.Exists(targetDir))
             {
               System.IO.Directory.CreateDirectory(targetDir);
@@ -239,7 +241,7 @@ namespace Solrivex.IO
             }
 
             //File kopieren
-            string targetFile = System.IO.Path.Combine(targetDirectory, file.Remove(0, sourceDirectory.Length + 1));
+            string targetFile = System.IO.Path.Combine(targetDirectory, file.Remove(0, prefix));
             // With overwrite false an existing target raises IOException, which stops the whole
             // copy with already copied files left in place.
             System.IO.File.Copy(file, targetFile, overwrite);

@@ -33,7 +33,7 @@ namespace Solrivex.IO
         try
         {
           //File-HMAC
-          HMACSHA1 hmac = new HMACSHA1(Encoding.GetEncoding("ISO-8859-1").GetBytes("FileHash"));
+          using (HMACSHA1 hmac = new HMACSHA1(Encoding.GetEncoding("ISO-8859-1").GetBytes("FileHash")))
           using (FileStream fileStream = new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.Read))
           {
             fileBytes = hmac.ComputeHash(fileStream);

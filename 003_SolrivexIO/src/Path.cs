@@ -34,9 +34,8 @@ namespace Solrivex.IO
     {
       if (path.StartsWith(@".\"))
       {
-        // Replace swaps every ".\" in the path, not only the leading one; the StartsWith check
-        // only decides whether any replacing happens.
-        return path.Replace(@".\", replace);
+        // Only the leading ".\" is replaced; a later one, as in "..\", stays.
+        return replace + path.Substring(2);
       }
       return path;
     }

@@ -32,6 +32,10 @@ namespace Solrivex.Tests
 				Assert.True(System.IO.Directory.Exists(temp["dst/leer"]));
 				Assert.Equal(new[] { 0, 50, 50, 100 }, percentages.ToArray());
 				Assert.Throws<SolrivexCommonException>(() => Solrivex.IO.Directory.Copy(temp["src"], temp["dst"], false));
+
+				Solrivex.IO.Directory.Copy(temp["src"] + System.IO.Path.DirectorySeparatorChar, temp["dst2"], false);
+				Assert.Equal("b", System.IO.File.ReadAllText(temp["dst2/sub/b.txt"]));
+				Assert.True(System.IO.Directory.Exists(temp["dst2/leer"]));
 			}
 		}
 
@@ -96,6 +100,20 @@ namespace Solrivex.Tests
 
 				Assert.True(new System.IO.FileInfo(temp["z/a.deflate"]).Length < text.Length);
 				Assert.Equal(text, System.IO.File.ReadAllText(temp["out/a.txt"]));
+
+				// a target without a directory part lies in the current folder
+				string name = "deflate-" + Guid.NewGuid().ToString("N");
+				try
+				{
+					DeflateCompressor.CompressFile(source, name + ".deflate");
+					DeflateCompressor.DecompressFile(name + ".deflate", name + ".txt");
+					Assert.Equal(text, System.IO.File.ReadAllText(name + ".txt"));
+				}
+				finally
+				{
+					System.IO.File.Delete(name + ".deflate");
+					System.IO.File.Delete(name + ".txt");
+				}
 			}
 		}
 
@@ -108,6 +126,13 @@ namespace Solrivex.Tests
 			Assert.Equal(@"\\" + machine + @"\D$", Solrivex.IO.Path.GetUNCPath(@"D:\"));
 			Assert.Null(Solrivex.IO.Path.GetUNCPath(@"relativ\test.txt"));
 			Assert.Null(Solrivex.IO.Path.GetUNCPath(""));
+		}
+
+		[Fact]
+		public void ReplaceRelativePathReplacesOnlyTheLeadingPart()
+		{
+			Assert.Equal(@"C:\Daten\a\..\b.txt", Solrivex.IO.Path.ReplaceRelativePath(@".\a\..\b.txt", @"C:\Daten\"));
+			Assert.Equal(@"a\.\b.txt", Solrivex.IO.Path.ReplaceRelativePath(@"a\.\b.txt", @"C:\Daten\"));
 		}
 	}
 }

@@ -32,11 +32,9 @@ namespace Solrivex.IO.Compression
       // makes the call do nothing without an error.
       if (sourceFile != null && targetFile != null && sourceFile.Length > 0 && targetFile.Length > 0 && System.IO.File.Exists(sourceFile) && bufferSize > 0)
       {
-        //Target Directory prüfen
-        if (!System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(targetFile)))
+        //Target Directory prüfen; a target without a directory part lies in the current folder
+        if (System.IO.Path.GetDirectoryName(targetFile).Length > 0 && !System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(targetFile)))
         {
-          // A target given without a directory part makes GetDirectoryName return an empty string,
-          // which CreateDirectory rejects.
           System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(targetFile));
         }
         
@@ -95,7 +93,7 @@ namespace Solrivex.IO.Compression
       {
         //Target Directory prüfen
         string dir = System.IO.Path.GetDirectoryName(targetFile);
-        if (!System.IO.Directory.Exists(dir))
+        if (dir.Length > 0 && !System.IO.Directory.Exists(dir))
         {
           System.IO.Directory.CreateDirectory(dir);
         }
