@@ -39,24 +39,32 @@ Public Class Methods
     End Sub
 
     Public Sub OpenFileAndProtect(ByVal strSqlParam As String, ByVal strMailMergeLocation As String, ByVal boolVisible As Boolean)
-        OpenFile(strSqlParam, strMailMergeLocation, boolVisible)
-        ' Needs Word still running: with boolVisible False, OpenFile has already quit it.
+        ' Word keeps running for the protection; without a window the protected document is saved
+        ' and Word quit afterwards, as OpenFile does.
+        OpenFile(strSqlParam, strMailMergeLocation, True)
         DokumentschutzSetzen()
+        If Not boolVisible Then
+            oApp.ActiveDocument.SaveAs(workingFileName)
+            oApp.Quit(False)
+        End If
     End Sub
 
     Public Sub OpenSeriendruckFileAndProtect(ByVal strSqlParam As String, ByVal strMailMergeLocation As String, ByVal boolVisible As Boolean, _
                 ByVal strDocName As String)
-        OpenFile(strSqlParam, strMailMergeLocation, boolVisible)
+        ' Word keeps running for the merge; without a window it is quit afterwards, as OpenFile does.
+        OpenFile(strSqlParam, strMailMergeLocation, True)
         ' Merges into a new document, then closes the window named strDocName without saving. The
         ' protection afterwards applies to whichever document is active then.
         Verbinden(strDocName)
         DokumentschutzSetzen()
+        If Not boolVisible Then oApp.Quit(False)
     End Sub
 
     Public Sub OpenSeriendruckFile(ByVal strSqlParam As String, ByVal strMailMergeLocation As String, ByVal boolVisible As Boolean, _
             ByVal strDocName As String)
-        OpenFile(strSqlParam, strMailMergeLocation, boolVisible)
+        OpenFile(strSqlParam, strMailMergeLocation, True)
         Verbinden(strDocName)
+        If Not boolVisible Then oApp.Quit(False)
     End Sub
 
     Public Sub DokumentschutzSetzen()
@@ -263,7 +271,7 @@ L0:
 
         Dim X, Y, intIndexZeilen, intCountFelder, intSpaltenMax, intZeilenMax, intAnzahlDatensaetze, intAnzahlFelder As Integer
 
-        ' Any error jumps to L0, which ends the sub without a message.
+        ' Any error jumps to L0, which shows it, closes the database and ends the sub.
         On Error GoTo L0
         ' Depends on where the previous bookmark left the selection.
         If oApp.Selection.Information(WdInformation.wdWithInTable) Then
@@ -313,8 +321,8 @@ L0:
                     ' Rowindex bestimmen 
                     oApp.Selection.Tables(1).Cell(2, 1).Select()
 
-                    ' Anzahl der Rowindizes minus Kopfzeile
-                    For Y = intZeilenMax + 1 To intAnzahlDatensaetze
+                    ' Anzahl der Rowindizes, mit der Kopfzeile bei qxtb
+                    For Y = intZeilenMax + 1 To intAnzahlDatensaetze + If(boolQXTB, 1, 0)
                         oApp.Selection.InsertRows(1)
                     Next
                     Y = 1
@@ -375,6 +383,8 @@ L0:
         Exit Sub
 
 L0:
+        MsgBox("Fehler in cmd_wahlkundmachung_Click: " & CStr(Err.Number) & " " & Err.Description & " " & Err.Erl)
+        If db IsNot Nothing Then db.Close()
     End Sub
 
     ' Textmarken, in denen nur einfache Felder ersetzt werden 
@@ -430,6 +440,7 @@ L0:
         Exit Sub
 L0:
         MsgBox("Fehler in cmd_wahlkundmachung_Click: " & CStr(Err.Number) & " " & Err.Description & " " & Err.Erl)
+        If db IsNot Nothing Then db.Close()
 
     End Sub
 #End Region

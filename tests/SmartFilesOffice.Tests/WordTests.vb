@@ -51,6 +51,16 @@ Public Class WordTests
 
             Assert.DoesNotContain("Datenquelle", output)
             Assert.Matches("(?s)gespeichert als .*Word: beendet", output)
+
+            ' protection and merge need Word still running; it is quit after them
+            f.Write("brief.doc", "Hallo «Name»")
+            Dim db = f.Database("daten.mdb", "CREATE TABLE personen (Name TEXT)", "INSERT INTO personen VALUES ('Anna')")
+            output = Fixture.Run(Sub() word.OpenFileAndProtect("SELECT * FROM personen", db, False))
+            Assert.Matches("(?s)brief.doc geschützt.*gespeichert als .*brief.doc.*Word: beendet", output)
+            output = Fixture.Run(Sub() word.OpenSeriendruckFile("SELECT * FROM personen", db, False, "brief.doc"))
+            Assert.Matches("(?s)mit 1 Datensätzen erstellt.*Fenster brief.doc geschlossen.*Word: beendet", output)
+            output = Fixture.Run(Sub() word.OpenSeriendruckFileAndProtect("SELECT * FROM personen", db, False, "brief.doc"))
+            Assert.Matches("(?s)Serienbrief\d+ geschützt.*Word: beendet", output)
         End Using
     End Sub
 
@@ -92,10 +102,11 @@ Public Class WordTests
         Using f As New Fixture()
             f.Write("wahl.doc", String.Join(vbLf, "Gemeinde: {gemeinde}", "Ohne: {fehlt}",
                                             "|{qryListe}|x|", "| | |", "Kopf:",
-                                            "|{qxtbKopf}| | |", "| | | |", "| | | |", "| | | |"))
+                                            "|{qxtbKopf}| | |", "| | | |", "| | | |", "| | | |",
+                                            "Kurz:", "|{qxtbKurz}| | |", "| | | |", "Fehlt:", "|{qryFehlt}|"))
             Dim db = f.Database("daten.mdb",
                 "CREATE TABLE tbl_textmarken_ersetzung (textmarke TEXT, abfrage TEXT, feld TEXT, tabelle TEXT, bedingung TEXT)",
-                "INSERT INTO tbl_textmarken_ersetzung VALUES ('gemeinde', NULL, 'name', 'gemeinden', 'id = 2'), ('qryListe', 'v_liste', NULL, NULL, NULL), ('qxtbKopf', 'v_liste', NULL, NULL, NULL)",
+                "INSERT INTO tbl_textmarken_ersetzung VALUES ('gemeinde', NULL, 'name', 'gemeinden', 'id = 2'), ('qryListe', 'v_liste', NULL, NULL, NULL), ('qxtbKopf', 'v_liste', NULL, NULL, NULL), ('qxtbKurz', 'v_liste', NULL, NULL, NULL), ('qryFehlt', 'v_fehlt', NULL, NULL, NULL)",
                 "CREATE TABLE gemeinden (id INTEGER, name TEXT)",
                 "INSERT INTO gemeinden VALUES (1, 'Graz'), (2, 'Wien')",
                 "CREATE TABLE personen (name TEXT, ort TEXT, plz TEXT)",
@@ -109,8 +120,11 @@ Public Class WordTests
 
             Assert.Equal(String.Join(vbLf, "Gemeinde: Wien", "Ohne: ",
                                      "|Anna|Wien|1010|", "|Bernd|Graz|8010|", "|Cora|Linz|4020|", "Kopf:",
-                                     "|name|ort|plz|", "|Anna|Wien|1010|", "|Bernd|Graz|8010|", "|Cora|Linz|4020|") & vbLf, f.Read("wahl.doc"))
-            Assert.Equal({"SmartFiles ©2007"}, boxes)
+                                     "|name|ort|plz|", "|Anna|Wien|1010|", "|Bernd|Graz|8010|", "|Cora|Linz|4020|",
+                                     "Kurz:", "|name|ort|plz|", "|Anna|Wien|1010|", "|Bernd|Graz|8010|", "|Cora|Linz|4020|",
+                                     "Fehlt:", "||") & vbLf, f.Read("wahl.doc"))
+            Assert.Equal(2, boxes.Count)
+            Assert.Equal("SmartFiles ©2007", boxes(0))
         End Using
     End Sub
 
