@@ -49,9 +49,12 @@ Public Class Methods
         adpDatasource = New OleDb.OleDbDataAdapter(cmdSql)
         dsArticles = New DataTable
         ' Fill loads every row before the connection closes, so the loop below works on the
-        ' in-memory table.
-        adpDatasource.Fill(dsArticles)
-        conDatabase.Close()
+        ' in-memory table. A failing query still closes it.
+        Try
+            adpDatasource.Fill(dsArticles)
+        Finally
+            conDatabase.Close()
+        End Try
 
         For Each drArticle In dsArticles.Rows
             oAppointment = oApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
@@ -157,10 +160,8 @@ Public Class Methods
     ''' </summary>
     Public Sub CreateAnAppointment(ByVal strSqlParam As String, ByVal strMailMergeLocation As String, ByVal strDesc As String)
 
-        ' Any failing statement, such as a missing column or an unparsable StartTime, is passed
-        ' over and the next statement still runs. An item can therefore be saved with some fields
-        ' left at their defaults, and this method never throws.
-        On Error Resume Next
+        ' Any failing statement, such as a missing database, a missing column or an unparsable
+        ' StartTime, throws to the caller, which shows it.
         Dim oItem As Outlook.AppointmentItem
         Dim adpDatasource As OleDbDataAdapter
         Dim cmdSql As New OleDbCommand
@@ -184,8 +185,11 @@ Public Class Methods
 
         adpDatasource = New OleDb.OleDbDataAdapter(cmdSql)
         dsArticles = New DataTable
-        adpDatasource.Fill(dsArticles)
-        conDatabase.Close()
+        Try
+            adpDatasource.Fill(dsArticles)
+        Finally
+            conDatabase.Close()
+        End Try
 
         For Each drArticle In dsArticles.Rows
             oFolder = oApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
@@ -236,7 +240,9 @@ Public Class Methods
 
         oAppointment = oApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
 
-        For Each item In itemsCalendar
+        ' Backwards, since a deleted item shifts the ones after it.
+        For i As Integer = itemsCalendar.Count To 1 Step -1
+            item = itemsCalendar(i)
             oAppointment = TryCast(item, Outlook.AppointmentItem)
             If Not oAppointment Is Nothing Then
 

@@ -44,7 +44,9 @@ namespace Microsoft.Office.Interop.Outlook
 
 		public MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType)
 		{
-			return new MAPIFolder(FolderType == OlDefaultFolders.olFolderCalendar ? Calendar.Load() : new List<AppointmentItem>());
+			List<AppointmentItem> items = FolderType == OlDefaultFolders.olFolderCalendar ? Calendar.Load() : new List<AppointmentItem>();
+			items.ForEach(i => i.Folder = items);
+			return new MAPIFolder(items);
 		}
 	}
 
@@ -65,7 +67,8 @@ namespace Microsoft.Office.Interop.Outlook
 		public Items Restrict(string Filter) { return new Items(new List<object>()); }
 		public object GetFirst() { _next = 0; return GetNext(); }
 		public object GetNext() { return _next < _items.Count ? _items[_next++] : null; }
-		public IEnumerator GetEnumerator() { return _items.GetEnumerator(); }
+		/// <summary>By position, as Outlook does: deleting an item moves the next one into its place.</summary>
+		public IEnumerator GetEnumerator() { for (int i = 0; i < _items.Count; i++) yield return _items[i]; }
 	}
 
 	/// <summary>The calendar file: the appointments that were saved.</summary>
@@ -123,6 +126,7 @@ namespace Microsoft.Office.Interop.Outlook
 		public bool AllDayEvent;
 		public bool UnRead;
 		private readonly Recipients _recipients = new Recipients();
+		internal List<AppointmentItem> Folder;
 
 		[XmlIgnore]
 		public Recipients Recipients { get { return _recipients; } }
@@ -142,6 +146,7 @@ namespace Microsoft.Office.Interop.Outlook
 		public void Delete()
 		{
 			Calendar.Change(this, true);
+			if (Folder != null) Folder.Remove(this);
 			Console.WriteLine("Outlook: Termin '{0}' gelöscht", Subject);
 		}
 

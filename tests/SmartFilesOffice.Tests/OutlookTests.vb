@@ -41,6 +41,11 @@ Public Class OutlookTests
 
     <Fact>
     Public Sub DeleteEntryRemovesOnlyBilledAppointmentsWithThatSubject()
+        ' two of them side by side: the second moves into the place of the first when it is deleted
+        Fixture.Run(Sub()
+                        Save("Sitzung", "Akte 9")
+                        Save("Sitzung", "Akte 9")
+                    End Sub)
         Dim output = Fixture.Run(Sub() Call New SmartFilesOutlook.Methods().DeleteEntry(New OutlookItem("Sitzung")))
 
         Assert.Equal({"Termin", "Frist", "Privat", "Sitzung", "Urlaub"}, Subjects())
