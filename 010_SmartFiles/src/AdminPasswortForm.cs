@@ -139,6 +139,7 @@ namespace SmartFiles {
                     // GKZ stays unchanged.
                     DialogResult = DialogResult.Abort;
                 }
+                enterGkzForm.Dispose();
             } else {
                 labelPasswordFalse.Visible = true;
             }

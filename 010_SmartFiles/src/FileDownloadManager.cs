@@ -183,6 +183,7 @@ namespace SmartFiles
                     if (dialogResult == DialogResult.Retry)
                     {
                         System.IO.File.Copy(inputFileName, selectfileForm.SaveFileName, true);
+                        selectfileForm.Dispose();
                         return new DocumentInformation(new InputFile("%#keineVerarbeitung#%", ""), new List<File>());
                     }
 

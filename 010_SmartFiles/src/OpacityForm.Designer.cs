@@ -128,8 +128,8 @@ namespace SmartFiles
       Cursor.Current = Cursors.SizeAll;
       if (e.Button == MouseButtons.Left)
       {
-        int x = -e.X - SystemInformation.FrameBorderSize.Width;
-        int y = -e.Y - SystemInformation.FrameBorderSize.Height;
+        int x = -e.X;
+        int y = -e.Y;
         this._mouseOffset = new Point(x, y);
         this._isMouseDown = true;
       }

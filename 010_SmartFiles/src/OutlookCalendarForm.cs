@@ -91,10 +91,10 @@ namespace SmartFiles
       Cursor.Current = Cursors.SizeAll;
       if (e.Button == MouseButtons.Left)
       {
-        // Example: a click at (20,10) with a 4x4 frame border gives offset (-24,-14); MouseMove
-        // then puts the form at cursor (500,300) plus offset, (476,286).
-        int x = -e.X - SystemInformation.FrameBorderSize.Width;
-        int y = -e.Y - SystemInformation.FrameBorderSize.Height;
+        // Example: a click at (20,10) gives offset (-20,-10); the borderless form has no frame.
+        // MouseMove then puts the form at cursor (500,300) plus offset, (480,290).
+        int x = -e.X;
+        int y = -e.Y;
         this._mouseOffset = new Point(x, y);
         this._isMouseDown = true;
       }

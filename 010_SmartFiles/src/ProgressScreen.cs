@@ -50,6 +50,8 @@ namespace SmartFiles {
             if ( disposing && components != null ) {
                 components.Dispose();
             }
+            // The static event would otherwise keep this screen alive and updating.
+            UpdateProgressBarEvent -= UpdateProgressBar;
             base.Dispose( disposing );
         }
         #endregion Constructor/Destructor
@@ -178,7 +180,7 @@ namespace SmartFiles {
 
             // Each update advances the bar by this amount. With the default Maximum of 100, a step
             // of 10 fills it after ten updates, and further steps stop at Maximum.
-            progressBarStatus.Step = progressBarStepSize;
+            StepSize = progressBarStepSize;
 
             UpdateProgressBarEvent += UpdateProgressBar;
         }
@@ -324,12 +326,12 @@ namespace SmartFiles {
             // Check if the left mouse is now down and store
             // the current position
             if ( e.Button == MouseButtons.Left ) {
-                // Calculate the mouse offset against the desktop
-                // by subtracting the form's left and top border size.
-                int xOffset = -e.X - SystemInformation.FrameBorderSize.Width;
-                // Negative offsets, for example click (10,5) with border 4x4 gives (-14,-9). Mouse
-                // at (500,300) then puts the form at (486,291).
-                int yOffset = -e.Y - SystemInformation.FrameBorderSize.Height;
+                // Calculate the mouse offset against the desktop; the
+                // borderless form has no frame to subtract.
+                int xOffset = -e.X;
+                // Negative offsets, for example click (10,5) gives (-10,-5). Mouse at (500,300)
+                // then puts the form at (490,295).
+                int yOffset = -e.Y;
 
                 MouseOffset = new Point( xOffset, yOffset );
                 _isMouseDown = true;

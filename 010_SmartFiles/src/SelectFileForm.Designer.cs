@@ -55,7 +55,7 @@ namespace SmartFiles
       this.buttonOpen.UseVisualStyleBackColor = false;
       this.buttonOpen.Click += new EventHandler(this.buttonOpen_Click);
       this.buttonCancel.BackColor = SystemColors.Window;
-      this.buttonCancel.DialogResult = DialogResult.Abort;
+      this.buttonCancel.DialogResult = DialogResult.None;
       this.buttonCancel.Location = new Point(284, 224);
       this.buttonCancel.Name = "buttonCancel";
       this.buttonCancel.Size = new Size(120, 23);
@@ -78,7 +78,7 @@ namespace SmartFiles
       this.listViewFiles.View = View.List;
       this.listViewFiles.SelectedIndexChanged += new EventHandler(this.listViewFiles_SelectedIndexChanged);
       this.buttonSaveAsCsv.BackColor = SystemColors.Window;
-      this.buttonSaveAsCsv.DialogResult = DialogResult.OK;
+      this.buttonSaveAsCsv.DialogResult = DialogResult.None;
       this.buttonSaveAsCsv.Enabled = false;
       this.buttonSaveAsCsv.Location = new Point(160, 224);
       this.buttonSaveAsCsv.Name = "buttonSaveAsCsv";

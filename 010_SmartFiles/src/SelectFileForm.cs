@@ -328,8 +328,8 @@ namespace SmartFiles
 
       if (e.Button == MouseButtons.Left)
       {
-        int xOffset = -e.X - SystemInformation.FrameBorderSize.Width;
-        int yOffset = -e.Y - SystemInformation.FrameBorderSize.Height;
+        int xOffset = -e.X - panelImage.Left;
+        int yOffset = -e.Y - panelImage.Top;
         _mouseOffset = new Point(xOffset, yOffset);
         _isMouseDown = true;
       }

@@ -98,7 +98,7 @@ namespace SmartFiles.Tests
 			using (Setup setup = new Setup())
 			{
 				string input = TwoTemplates(setup);
-				int step = 0;
+				int step = 0, closed = 0;
 				string output;
 				using (Ui ui = new Ui(form =>
 				{
@@ -119,11 +119,14 @@ namespace SmartFiles.Tests
 						list.Items[1].Selected = true;
 						Assert.Equal("Für diese Verarbeitung benötigen sie einen Lizenzschlüssel!", description.Text);
 						Assert.False(open.Enabled);
+						form.FormClosed += (s, e) => closed++;
 						Ui.Press(form, "buttonCancel");
 						step = 1;
 					}
 					if (step != 2)
 						return false;
+					// No keeps the selection open; it is not closed and shown again
+					Assert.Equal(0, closed);
 					list.Items[0].Selected = true;
 					Assert.Equal("Ohne Lizenz", description.Text);
 					Assert.True(open.Enabled);
@@ -179,15 +182,34 @@ namespace SmartFiles.Tests
 				setup.Publish();
 				string csv = Path.Combine(setup.Root, "gespeichert.csv");
 				string output;
+				int step = 0, closed = 0;
 				using (Ui ui = new Ui(form =>
 				{
 					if (form.Name == "SelectFileForm")
 					{
-						Assert.Single(Ui.Find<ListView>(form, "listViewFiles").Items);
+						if (step == 0)
+						{
+							Assert.Single(Ui.Find<ListView>(form, "listViewFiles").Items);
+							form.FormClosed += (s, e) => closed++;
+							Ui.Press(form, "buttonSaveAsCsv");
+							step = 1;
+						}
+						if (step != 2)
+							return false;
+						// a cancelled save dialog leaves the selection open
+						Assert.Equal(0, closed);
 						Ui.Press(form, "buttonSaveAsCsv");
 						return true;
 					}
-					return Ui.SaveAs(form, csv);
+					if (step == 1 && form.GetType().FullName == "System.Windows.Forms.CommonDialog+DialogForm")
+					{
+						Button cancel = Ui.All(form).OfType<Button>().First(b => b.Text == "Cancel");
+						cancel.Focus();
+						cancel.PerformClick();
+						step = 2;
+						return false;
+					}
+					return step == 2 && Ui.SaveAs(form, csv);
 				}))
 				{
 					output = Setup.Main("-show", input);
