@@ -58,7 +58,8 @@ namespace SmartFilesCommon
         public void LogException(object sender, string message, Exception exc)
         {
             const long LogFileSize = 4800000;
-            string logPath = Path.Combine(Environment.CurrentDirectory, "SmartFilesProtokoll.log");
+            // The folder that LogFileLocation.ExecutableDirectory writes to
+            string logPath = Path.Combine(Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), "SmartFilesProtokoll.log");
 
             // Check if the size of logfile is greater than constant
             // than delete the file

@@ -21,6 +21,10 @@ namespace SmartFiles.Tests
 				setup.Document("Anderes.xls", setup.Template("x.doc", "%#CONFIGFOLDER#%/x.zip", "*"));
 				setup.Publish();
 				string saved = Path.Combine(setup.Root, "fehler.txt");
+				// a full log beside the program is started anew, whatever the working folder
+				string log = Path.Combine(InProgram.Folder, "SmartFilesProtokoll.log");
+				File.WriteAllBytes(log, new byte[4800000]);
+				Environment.CurrentDirectory = setup.Root;
 				bool pressed = false;
 				using (Ui ui = new Ui(form =>
 				{
@@ -43,7 +47,8 @@ namespace SmartFiles.Tests
 					Assert.Contains(ui.Seen, s => s.StartsWith("ExceptionForm|SmartFiles|Für die Datei 'C_STD.xls' ist keine Verarbeitung konfiguriert!"));
 				}
 				Assert.StartsWith("Exception: 'Für die Datei 'C_STD.xls' ist keine Verarbeitung konfiguriert!'", File.ReadAllText(saved));
-				Assert.Contains("Für die Datei 'C_STD.xls' ist keine Verarbeitung konfiguriert!", File.ReadAllText(Path.Combine(InProgram.Folder, "SmartFilesProtokoll.log")));
+				Assert.Contains("Für die Datei 'C_STD.xls' ist keine Verarbeitung konfiguriert!", File.ReadAllText(log));
+				Assert.True(new FileInfo(log).Length < 100000);
 			}
 		}
 
