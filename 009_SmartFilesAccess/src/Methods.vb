@@ -8,7 +8,8 @@ Public Class Methods
         '                                  MDB-Datei, auf die die vorhandenen Tabellen
         '                                  verlinkt werden    
         '----------------------------------------------------------------------------
-        On Error Resume Next
+        ' Any error quits Access and goes on to the caller.
+        On Error GoTo L0
 
         Dim strAccessDatabase As String
         Dim strCSVFilePath As String
@@ -82,8 +83,13 @@ Public Class Methods
             End If
         Next tdf
         objAccess.CurrentDb.Close()
+        objAccess.Quit()
+        Exit Sub
 
-
+L0:
+        Dim errorToThrow As Exception = Err.GetException()
+        If objAccess IsNot Nothing Then objAccess.Quit()
+        Throw errorToThrow
     End Sub
 
 End Class

@@ -14,6 +14,12 @@ Public Class AccessTests
             Assert.Equal("Text;DATABASE=" & f.Folder.Replace("/", "\") & "\", f.Query(db, "SELECT Connect FROM dao_links WHERE Name = 'personen'"))
             Assert.Equal("Text;DATABASE=C:\alt", f.Query(db, "SELECT Connect FROM dao_links WHERE Name = 'orte'"))
             Assert.Contains("Tabelle personen neu verknüpft", output)
+            Assert.EndsWith("Access: beendet" & Environment.NewLine, output)
+
+            ' a database that is not there is reported, and Access quit all the same
+            Dim missing = f.Folder.Replace("/", "") & "ehlt.mdb"
+            output = Fixture.Run(Sub() Assert.Throws(Of FileNotFoundException)(Sub() Call New SmartFilesAccess.Methods().SetzePfade("personen.csv", missing)))
+            Assert.Contains("Access: beendet", output)
         End Using
     End Sub
 End Class
