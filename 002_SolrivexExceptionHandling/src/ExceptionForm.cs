@@ -53,8 +53,13 @@ namespace Solrivex.ExceptionHandling
 			_exceptionFormular = new Form();
 			ExceptionForm frmShow = new ExceptionForm(exc);
 			_exceptionFormular.Text = caption;
-			// Modal; returns once buttonOK closes the form.
+			// Modal; returns once buttonOK closes the form, which is then released with its
+			// controls, image and save dialog.
 			_exceptionFormular.ShowDialog();
+			Image errorImage = frmShow.pictureBoxErrorImage.Image;
+			_exceptionFormular.Dispose();
+			errorImage.Dispose();
+			frmShow.saveFileDialog.Dispose();
 		}
 
             /// <summary>

@@ -42,14 +42,14 @@ namespace Solrivex.Zip
 							ZipEntry fileEntry = new ZipEntry(System.IO.Path.GetFileName(fileToZip));
 							zipStream.PutNextEntry(fileEntry);
 						  
-							// read file and write to Zip
-							System.IO.FileStream fileStream = System.IO.File.OpenRead(fileToZip);
-							int bytesRead;
-							while ((bytesRead = fileStream.Read(sourceFile, 0, sourceFile.Length)) > 0) {
-								System.Diagnostics.Trace.Write(".");
-								zipStream.Write(sourceFile, 0, bytesRead);
+							// read file and write to Zip; the file is closed on a failure too
+							using (System.IO.FileStream fileStream = System.IO.File.OpenRead(fileToZip)) {
+								int bytesRead;
+								while ((bytesRead = fileStream.Read(sourceFile, 0, sourceFile.Length)) > 0) {
+									System.Diagnostics.Trace.Write(".");
+									zipStream.Write(sourceFile, 0, bytesRead);
+								}
 							}
-							fileStream.Close();
         					
 							System.Diagnostics.Trace.WriteLine("");
 						}
