@@ -25,12 +25,17 @@ namespace SmartFiles.Tests
 				string log = Path.Combine(InProgram.Folder, "SmartFilesProtokoll.log");
 				File.WriteAllBytes(log, new byte[4800000]);
 				Environment.CurrentDirectory = setup.Root;
-				bool pressed = false;
+				bool details = false, pressed = false;
 				using (Ui ui = new Ui(form =>
 				{
-					if (form.Name == "ExceptionForm" && !pressed)
+					if (form.Name == "ExceptionForm" && !details)
 					{
 						Ui.Click(form, "buttonDetails");
+						// the new height reaches the form once the window system has taken it
+						details = true;
+					}
+					else if (form.Name == "ExceptionForm" && !pressed)
+					{
 						Assert.Equal(324, form.Height);
 						Ui.Press(form, "buttonSave");
 						pressed = true;
