@@ -17,7 +17,7 @@ Public Class AccessTests
             Assert.EndsWith("Access: beendet" & Environment.NewLine, output)
 
             ' a database that is not there is reported, and Access quit all the same
-            Dim missing = f.Folder.Replace("/", "") & "ehlt.mdb"
+            Dim missing = f.Folder.Replace("/", "\") & "\fehlt.mdb"
             output = Fixture.Run(Sub() Assert.Throws(Of FileNotFoundException)(Sub() Call New SmartFilesAccess.Methods().SetzePfade("personen.csv", missing)))
             Assert.Contains("Access: beendet", output)
         End Using
