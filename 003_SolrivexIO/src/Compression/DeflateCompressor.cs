@@ -33,9 +33,10 @@ namespace Solrivex.IO.Compression
       if (sourceFile != null && targetFile != null && sourceFile.Length > 0 && targetFile.Length > 0 && System.IO.File.Exists(sourceFile) && bufferSize > 0)
       {
         //Target Directory prüfen; a target without a directory part lies in the current folder
-        if (System.IO.Path.GetDirectoryName(targetFile).Length > 0 && !System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(targetFile)))
+        string dir = System.IO.Path.GetDirectoryName(targetFile);
+        if (dir.Length > 0 && !System.IO.Directory.Exists(dir))
         {
-          System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(targetFile));
+          System.IO.Directory.CreateDirectory(dir);
         }
         
         // Öffnet die Source File Daten
