@@ -7,7 +7,7 @@ namespace Solrivex.Common
 	public static class StringManipulator
 	{
 		/// <summary>
-		/// Erfäst einen Substring
+		/// Erfasst einen Substring
 		/// </summary>
 		public static String ExtractSubstring(String value, String search, String delimiter)
 		{
@@ -15,7 +15,7 @@ namespace Solrivex.Common
 		}
 
 		/// <summary>
-		/// Erfäst einen Substring
+		/// Erfasst einen Substring
 		/// </summary>
 		public static String ExtractSubstring(String value, String search, String delimiter, Boolean ignoreCase)
 		{
@@ -49,8 +49,7 @@ namespace Solrivex.Common
 				
 				if(end != -1)
 				{
-					String returnValue = originalValue.Substring(start, end - start);
-					return returnValue;
+					return originalValue.Substring(start, end - start);
 				}
 			}
 
@@ -294,15 +293,15 @@ namespace Solrivex.Common
 			Int32 firstPos = -1;
 			comment = null;
 
-			foreach (StringAreaIdentifier converter in comments)
+			foreach (StringAreaIdentifier identifier in comments)
 			{
-				Int32 pos = line.IndexOf(converter.Start, offset);
+				Int32 pos = line.IndexOf(identifier.Start, offset);
 
 				if (pos != -1)
 				{
 					if (pos < firstPos || firstPos == -1)
 					{
-						comment = converter;
+						comment = identifier;
 						firstPos = pos;
 					}
 				}

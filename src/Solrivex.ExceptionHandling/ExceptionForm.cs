@@ -51,15 +51,15 @@ namespace Solrivex.ExceptionHandling
 			// Must come before the constructor, because InitializeComponent adds the controls to
 			// this form. Each call replaces the form held in the static field.
 			_exceptionFormular = new Form();
-			ExceptionForm frmShow = new ExceptionForm(exc);
+			ExceptionForm exceptionForm = new ExceptionForm(exc);
 			_exceptionFormular.Text = caption;
 			// Modal; returns once buttonOK closes the form, which is then released with its
 			// controls, image and save dialog.
 			_exceptionFormular.ShowDialog();
-			Image errorImage = frmShow.pictureBoxErrorImage.Image;
+			Image errorImage = exceptionForm.pictureBoxErrorImage.Image;
 			_exceptionFormular.Dispose();
 			errorImage.Dispose();
-			frmShow.saveFileDialog.Dispose();
+			exceptionForm.saveFileDialog.Dispose();
 		}
 
             /// <summary>

@@ -250,12 +250,12 @@ namespace Solrivex.IO
             if (progress != null)
             {
               // Percentage after copying, e.g. the last of 8 files gives 800/8 = 100.
-              int i2 = (100 * (i + 1)) / files.Length;
-              if (i2 > 100)
+              int percentage = (100 * (i + 1)) / files.Length;
+              if (percentage > 100)
               {
-                i2 = 100;
+                percentage = 100;
               }
-              progress(null, new ProgressEventArgs(i2, String.Format("Datei '{0}' kopiert", System.IO.Path.GetFileName(file))));
+              progress(null, new ProgressEventArgs(percentage, String.Format("Datei '{0}' kopiert", System.IO.Path.GetFileName(file))));
             }
           }
         }

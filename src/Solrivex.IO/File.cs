@@ -171,8 +171,8 @@ namespace Solrivex.IO
 		{	
       // The message first names the target file and is switched to the default file just before
       // copying, so errors name the step that failed.
-      string msg = "Fehler beim Kopieren der Datei '{0}'!";
-			string msg2 = String.Format(msg, file); 
+      string msgFormat = "Fehler beim Kopieren der Datei '{0}'!";
+			string msg = String.Format(msgFormat, file);
 			try
 			{
 				if (!System.IO.File.Exists(file))
@@ -180,7 +180,7 @@ namespace Solrivex.IO
 					// The target folder is created first because File.Copy does not create missing
 					// directories.
 					Directory.CreateDirectoryIfNotExists(System.IO.Path.GetDirectoryName(file));
-					msg2 = String.Format(msg, defaultFile);
+					msg = String.Format(msgFormat, defaultFile);
 
 					// overwrite true covers the case where the file appears between the existence
 					// check and the copy.
@@ -189,7 +189,7 @@ namespace Solrivex.IO
 			}
 			catch (Exception e)
 			{
-				throw new SolrivexCommonException(msg2, e);
+				throw new SolrivexCommonException(msg, e);
 			}
 		}
 		#endregion

@@ -20,7 +20,7 @@ namespace Solrivex.IO
       // without doubling the separator.
       if (!path.EndsWith(@"\"))
       {
-        return path += @"\";
+        return path + @"\";
       }
       return path;
     }

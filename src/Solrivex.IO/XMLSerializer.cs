@@ -16,7 +16,7 @@ namespace Solrivex.IO
     /// </summary>
     public static object LoadXML(string file, Type destinationType)
     {
-      string errorMSg = String.Format("Fehler beim Laden vom File '{0}'!", file);
+      string errorMsg = String.Format("Fehler beim Laden vom File '{0}'!", file);
       
       // Datei laden
       try
@@ -26,29 +26,26 @@ namespace Solrivex.IO
         {
           // Von XML array deserialisieren
           XmlSerializer serializer = new XmlSerializer(destinationType);
-          object item = serializer.Deserialize(reader);
-
-          // Return xml Array object
-          return item;
+          return serializer.Deserialize(reader);
         }
       }
       catch (UnauthorizedAccessException e)
       {
-        throw new SolrivexCommonException(errorMSg, e);
+        throw new SolrivexCommonException(errorMsg, e);
       }
       catch (IOException e)
       {
-        throw new SolrivexCommonException(errorMSg, e);
+        throw new SolrivexCommonException(errorMsg, e);
       }
       catch (ArgumentException e)
       {
-        throw new SolrivexCommonException(errorMSg, e);
+        throw new SolrivexCommonException(errorMsg, e);
       }
       catch (InvalidOperationException e)
       {
         // XmlSerializer reports malformed XML or a type mismatch as InvalidOperationException, so
         // this turns bad content into SolrivexCommonException too.
-        throw new SolrivexCommonException(errorMSg, e);
+        throw new SolrivexCommonException(errorMsg, e);
       }
     }
 

@@ -26,8 +26,6 @@ namespace Solrivex.Reflection
             if (!File.Exists(assemblyPath))
                 throw new SolrivexCommonException(String.Format("Fehler beim Laden des Assemblies '{0}', Assembly wurde existiert nicht!", assemblyPath));
 
-            object filterConfigObject = null;
-
             string errorMessage = String.Format("Fehler beim Laden des Assemblies '{0}'!", assemblyPath);
 
             try
@@ -46,8 +44,7 @@ namespace Solrivex.Reflection
                         {
                             // Requires a public parameterless constructor; exceptions raised by
                             // CreateInstance or the constructor are not wrapped.
-                            filterConfigObject = Activator.CreateInstance(assemblyType);
-                            return filterConfigObject;
+                            return Activator.CreateInstance(assemblyType);
                         }
                     }
                 }
@@ -79,7 +76,7 @@ namespace Solrivex.Reflection
 
             // Reached only when no type implements the interface, so the result is null in that
             // case.
-            return filterConfigObject;
+            return null;
         }
 
         /// <summary>
@@ -98,7 +95,7 @@ namespace Solrivex.Reflection
 
 
             string errorMessage = String.Format("Fehler beim Laden des Assemblies '{0}'!", assemblyPath);
-            object filterConfigObject = null;
+            object createdObject = null;
 
             try
             {
@@ -109,7 +106,7 @@ namespace Solrivex.Reflection
                     // is not picked.
                     if (assemblyType.BaseType == baseType)
                     {
-                        filterConfigObject = Activator.CreateInstance(assemblyType);
+                        createdObject = Activator.CreateInstance(assemblyType);
                         // Stops at the first match, so later matching types are ignored.
                         break;
                     }
@@ -141,7 +138,7 @@ namespace Solrivex.Reflection
             }
 
             // Null when no type in the assembly has baseType as its direct base type.
-            return filterConfigObject;
+            return createdObject;
         }
     }
 }

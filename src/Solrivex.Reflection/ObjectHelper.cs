@@ -28,11 +28,11 @@ namespace Solrivex.Reflection
                     {
                         // GetInterfaces also lists interfaces inherited from base classes and
                         // other interfaces, so indirect implementations are found too.
-                        foreach (Type interfaceTypeLoop in interfaces)
+                        foreach (Type implementedInterface in interfaces)
                         {
                             // Exact type equality only; a generic interface definition does not
                             // match its constructed forms.
-                            if (interfaceTypeLoop == interfaceType)
+                            if (implementedInterface == interfaceType)
                                 return true;
                         }//foreach
                     }//if

@@ -13,14 +13,14 @@ namespace Solrivex.Zip
 	{
 		public static void ZipFiles(string zipFileName, string[] filesToZip)
 		{			
-			System.Collections.Generic.List<string> _filesToZip = new System.Collections.Generic.List<string>();
+			System.Collections.Generic.List<string> existingFiles = new System.Collections.Generic.List<string>();
 			foreach (string fileToZip in filesToZip) 
 				if (System.IO.File.Exists(fileToZip))
-					_filesToZip.Add(fileToZip);
+					existingFiles.Add(fileToZip);
 
 			// Nothing is written when the name is empty or none of the given files exist; missing
 			// files are skipped without notice.
-			if (zipFileName.Length>0 && _filesToZip.Count>0) {
+			if (zipFileName.Length>0 && existingFiles.Count>0) {
 				try {
 					System.Diagnostics.Trace.WriteLine(string.Format("Creating {0}", zipFileName));
 				
@@ -34,8 +34,8 @@ namespace Solrivex.Zip
 					Solrivex.IO.Directory.CreateDirectoryIfNotExists(targetPath);
 					
 					using (ZipOutputStream zipStream = new ZipOutputStream(System.IO.File.Create(zipFileName))) {
-						byte[] sourceFile = new byte[4096];
-        				foreach (string fileToZip in _filesToZip) {
+						byte[] buffer = new byte[4096];
+        				foreach (string fileToZip in existingFiles) {
         					System.Diagnostics.Trace.WriteLine(string.Format("Adding {0}", fileToZip));
         					
 							// add to zip
@@ -45,9 +45,9 @@ namespace Solrivex.Zip
 							// read file and write to Zip; the file is closed on a failure too
 							using (System.IO.FileStream fileStream = System.IO.File.OpenRead(fileToZip)) {
 								int bytesRead;
-								while ((bytesRead = fileStream.Read(sourceFile, 0, sourceFile.Length)) > 0) {
+								while ((bytesRead = fileStream.Read(buffer, 0, buffer.Length)) > 0) {
 									System.Diagnostics.Trace.Write(".");
-									zipStream.Write(sourceFile, 0, bytesRead);
+									zipStream.Write(buffer, 0, bytesRead);
 								}
 							}
         					
@@ -80,17 +80,17 @@ namespace Solrivex.Zip
 			try {
 				// icsharp.ziplib hat eine sehr ineffizienze ReadFully-Methode verwendet,
 				// daher copiere ich zuerst das Zipfile
-				string zipFil2 = zipFile + ".zip";
-				Solrivex.IO.File.Delete(zipFil2);
+				string zipFileCopy = zipFile + ".zip";
+				Solrivex.IO.File.Delete(zipFileCopy);
 				// The copy is read instead of the archive itself and deleted at the end. On
 				// failure the copy stays behind, but the next call deletes it first.
-				System.IO.File.Copy(zipFile, zipFil2);
+				System.IO.File.Copy(zipFile, zipFileCopy);
 				
 				string  targFileName = GetFilledValue(targetFileName, null);
 				string targDirName = GetFilledValue(targetDirectory, Solrivex.IO.Path.GetDirectoryName(zipFile));  // als Defaultwert wird das Verzeichnis des Zip-Files verwendet
 								
 				System.IO.Directory.CreateDirectory(targDirName);
-				using (ZipInputStream zipInputStream = new ZipInputStream(System.IO.File.OpenRead(zipFil2))) {
+				using (ZipInputStream zipInputStream = new ZipInputStream(System.IO.File.OpenRead(zipFileCopy))) {
 				    ZipEntry theEntry = zipInputStream.GetNextEntry();
 					while (theEntry!=null) {
 						if (theEntry.IsDirectory) {
@@ -120,7 +120,7 @@ namespace Solrivex.Zip
 					}
 				}
 				
-				Solrivex.IO.File.Delete(zipFil2);
+				Solrivex.IO.File.Delete(zipFileCopy);
 			}
 			catch (Exception ex) {
 				string message = string.Format("Fehler beim Entzippen der Datei '{0}'!", zipFile);

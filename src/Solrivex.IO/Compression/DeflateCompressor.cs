@@ -99,10 +99,10 @@ namespace Solrivex.IO.Compression
           System.IO.Directory.CreateDirectory(dir);
         }
         //File einlesen
-        using (FileStream gzipFileStream = System.IO.File.Open(file, FileMode.Open, FileAccess.Read))
+        using (FileStream compressedFileStream = System.IO.File.Open(file, FileMode.Open, FileAccess.Read))
         {
-          // Dekomprimiert die Gzip File über den Deflate Stream
-          using (DeflateStream deflateStream = new DeflateStream(gzipFileStream, CompressionMode.Decompress, false))
+          // Dekomprimiert die Datei über den Deflate Stream
+          using (DeflateStream deflateStream = new DeflateStream(compressedFileStream, CompressionMode.Decompress, false))
           {
             // X-tracted/Uncompressed Data erstellen
             using (FileStream newFileStream = System.IO.File.Create(targetFile))
@@ -116,7 +116,7 @@ namespace Solrivex.IO.Compression
                 // A read of 0 means the deflate stream has no more output.
                 bytesRead = deflateStream.Read(buffer, 0, bufferSize);
                 newFileStream.Write(buffer, 0, bytesRead);
-              } while (gzipFileStream.Length != gzipFileStream.Position || bytesRead > 0);
+              } while (compressedFileStream.Length != compressedFileStream.Position || bytesRead > 0);
             }
           }
         }
