@@ -22,39 +22,39 @@ Public Class Methods
         Dim dbs As dao.Database
         dbs = objAccess.CurrentDb
 
-        Dim lngDatabase As Integer
+        Dim lngIndex As Integer
 
         'Tabellendefinitionen abarbeiten
         ' Index 0 und 1 sind MSysObjects und MSysACEs
         ' beide mit negativen Attributes
         '----------------------------------------------------------------------------
-        Dim strTableName As String
+        Dim strDatabaseName As String
 
         Dim tdf As dao.TableDef
-        Dim ch As String
-        Dim ch2 As String
+        Dim strOldFolder As String
+        Dim strChar As String
 
-        ch2 = ""
+        strChar = ""
 
-        For lngDatabase = 2 To dbs.TableDefs.Count - 1
-            If dbs.TableDefs(lngDatabase).Connect <> "" Then
-                strAccessDatabase = dbs.TableDefs(lngDatabase).Connect
+        For lngIndex = 2 To dbs.TableDefs.Count - 1
+            If dbs.TableDefs(lngIndex).Connect <> "" Then
+                strAccessDatabase = dbs.TableDefs(lngIndex).Connect
                 strMDBFilePath = Right(strAccessDatabase, Len(strAccessDatabase) - InStr(1, strAccessDatabase, ":") + 2)
                 Exit For
             End If
         Next
 
-        strTableName = dbs.Name
-        lngDatabase = Len(strTableName)
+        strDatabaseName = dbs.Name
+        lngIndex = Len(strDatabaseName)
 
         'Programm-Root Verzeichnis ermitteln
         '----------------------------------------------------------------------------
-        While ch2 <> "\"
-            lngDatabase = lngDatabase - 1
-            ch2 = Mid(strTableName, lngDatabase, 1)
+        While strChar <> "\"
+            lngIndex = lngIndex - 1
+            strChar = Mid(strDatabaseName, lngIndex, 1)
         End While
 
-        strAccessDatabase = Left(strTableName, lngDatabase)
+        strAccessDatabase = Left(strDatabaseName, lngIndex)
 
         'CSV Dateipfade ersetzen
         '----------------------------------------------------------------------------
@@ -69,14 +69,14 @@ Public Class Methods
                         strCSVFilePath = tdf.Connect
                         ' Takes the path from one character before the first colon, e.g.
                         ' "Text;DATABASE=C:\old" gives "C:\old".
-                        ch = Right(strCSVFilePath, Len(strCSVFilePath) _
+                        strOldFolder = Right(strCSVFilePath, Len(strCSVFilePath) _
                                             - InStr(1, strCSVFilePath, ":") + 2)
-                        ch = ch + "\"
+                        strOldFolder = strOldFolder + "\"
 
-                        ' The +1 cancels the backslash added to ch, so for a Connect of 20
-                        ' characters and ch "C:\old\" the Left(20 - 7 + 1) call keeps
+                        ' The +1 cancels the backslash added to strOldFolder, so for a Connect of 20
+                        ' characters and strOldFolder "C:\old\" the Left(20 - 7 + 1) call keeps
                         ' "Text;DATABASE=" and the new folder follows it.
-                        tdf.Connect = Left(tdf.Connect, Len(tdf.Connect) - Len(ch) + 1) + strAccessDatabase
+                        tdf.Connect = Left(tdf.Connect, Len(tdf.Connect) - Len(strOldFolder) + 1) + strAccessDatabase
                         tdf.RefreshLink()
                     End If
                 End If

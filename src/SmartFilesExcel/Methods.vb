@@ -9,7 +9,7 @@ Public Class Methods
         oApp = CreateObject("Excel.Application")
         If oApp Is Nothing Then
             Console.WriteLine("ERROR: EXCEL couldn't be started!")
-            Environment.ExitCode = &H0
+            Environment.ExitCode = 0
             Exit Sub
         End If
         oApp.Visible = True

@@ -28,8 +28,8 @@ Public Class Methods
         Dim adpDatasource As OleDbDataAdapter
         Dim cmdSql As New OleDbCommand
         Dim conDatabase As OleDbConnection
-        Dim dsArticles As DataTable
-        Dim drArticle As DataRow
+        Dim dtAppointments As DataTable
+        Dim drAppointment As DataRow
 
 
         ' It may not even be running.
@@ -47,23 +47,23 @@ Public Class Methods
         cmdSql.CommandType = CommandType.StoredProcedure
 
         adpDatasource = New OleDb.OleDbDataAdapter(cmdSql)
-        dsArticles = New DataTable
+        dtAppointments = New DataTable
         ' Fill loads every row before the connection closes, so the loop below works on the
         ' in-memory table. A failing query still closes it.
         Try
-            adpDatasource.Fill(dsArticles)
+            adpDatasource.Fill(dtAppointments)
         Finally
             conDatabase.Close()
         End Try
 
-        For Each drArticle In dsArticles.Rows
+        For Each drAppointment In dtAppointments.Rows
             oAppointment = oApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
             With oAppointment
                 .MeetingStatus = Outlook.OlMeetingStatus.olMeetingReceived
                 ' The query must return the columns TerminText and Datum. CDate throws on a null
                 ' or unparsable Datum.
-                .Subject = drArticle.Item("TerminText").ToString
-                .Start = CDate(drArticle.Item("Datum"))
+                .Subject = drAppointment.Item("TerminText").ToString
+                .Start = CDate(drAppointment.Item("Datum"))
                 ' Duration is in minutes, so a 9:00 start ends at 9:15.
                 .Duration = 15
                 .Body = "blablabla"
@@ -94,13 +94,13 @@ Public Class Methods
         Dim item As Object
         Dim bolFound As Boolean
         Dim oAppointment As Outlook.AppointmentItem
-        Dim neoOutlookListEntry As OutlookEntry
+        Dim newOutlookEntry As OutlookEntry
         Dim listOutlookEntries As New List(Of OutlookEntry)
 
         ' It may not even be running.
         Me.OpenApplication()
 
-        neoOutlookListEntry = New OutlookEntry
+        newOutlookEntry = New OutlookEntry
 
         ' Get a handle to a Calendar folder.
         oApp.Session.Logon()
@@ -136,11 +136,11 @@ Public Class Methods
 
                         ' The first appointment with a new billing text starts its own group.
                         If bolFound = False Then
-                            neoOutlookListEntry = New OutlookEntry
-                            neoOutlookListEntry.Description = oAppointment.BillingInformation
-                            neoOutlookListEntry.ListItems = New List(Of OutlookItem)
-                            neoOutlookListEntry.ListItems.Add(New OutlookItem(oAppointment.Subject))
-                            listOutlookEntries.Add(neoOutlookListEntry)
+                            newOutlookEntry = New OutlookEntry
+                            newOutlookEntry.Description = oAppointment.BillingInformation
+                            newOutlookEntry.ListItems = New List(Of OutlookItem)
+                            newOutlookEntry.ListItems.Add(New OutlookItem(oAppointment.Subject))
+                            listOutlookEntries.Add(newOutlookEntry)
                         End If
 
                     End If  'end check contains
@@ -166,8 +166,8 @@ Public Class Methods
         Dim adpDatasource As OleDbDataAdapter
         Dim cmdSql As New OleDbCommand
         Dim conDatabase As OleDbConnection
-        Dim dsArticles As DataTable
-        Dim drArticle As DataRow
+        Dim dtAppointments As DataTable
+        Dim drAppointment As DataRow
         Dim oFolder As Outlook.MAPIFolder
         Dim oItems As Outlook.Items
 
@@ -184,25 +184,25 @@ Public Class Methods
         cmdSql.CommandType = CommandType.StoredProcedure
 
         adpDatasource = New OleDb.OleDbDataAdapter(cmdSql)
-        dsArticles = New DataTable
+        dtAppointments = New DataTable
         Try
-            adpDatasource.Fill(dsArticles)
+            adpDatasource.Fill(dtAppointments)
         Finally
             conDatabase.Close()
         End Try
 
-        For Each drArticle In dsArticles.Rows
+        For Each drAppointment In dtAppointments.Rows
             oFolder = oApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
             oItems = oFolder.Items
 
             ' Create an item.
             oItem = oApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
             ' Give it a subject.
-            oItem.Subject = drArticle.Item("Subject").ToString
-            oItem.Body = drArticle.Item("Body").ToString
+            oItem.Subject = drAppointment.Item("Subject").ToString
+            oItem.Body = drAppointment.Item("Body").ToString
             oItem.Sensitivity = Outlook.OlSensitivity.olNormal
             ' The string is converted to a date using the current culture.
-            oItem.Start = drArticle.Item("StartTime").ToString
+            oItem.Start = drAppointment.Item("StartTime").ToString
             ' GetCalendarItems selects by this text, so strDesc must contain the category passed
             ' there as strKat.
             oItem.BillingInformation = strDesc
@@ -263,7 +263,7 @@ Public Class Methods
 
 
 
-    Private Sub CreateAMeatingRequest()
+    Private Sub CreateAMeetingRequest()
         Dim oOutlookApp As New Outlook.Application
         Dim oAppointment As Outlook.AppointmentItem
         Dim oRecipient As Outlook.Recipient
@@ -313,9 +313,7 @@ Public Class Methods
         Dim oMailItem As Outlook.MailItem
         Dim oNameSpace As Outlook.NameSpace
         Dim i As Integer
-        Dim vItem As Object
 
-        vItem = "IPM.Note"
         oNameSpace = oOutlookApp.GetNamespace("MAPI")
         oFolder = oNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
         oItems = oFolder.Items
@@ -326,7 +324,7 @@ Public Class Methods
         ' Outlook collections are 1-based.
         For i = 1 To oItems.Count
             ' Only plain mail items are cast, so the assignment to a MailItem below holds.
-            If oItems(i).MessageClass = vItem Then
+            If oItems(i).MessageClass = "IPM.Note" Then
                 oMailItem = oItems(i)
                 Console.WriteLine(i)
                 Console.WriteLine(oMailItem.SenderName)

@@ -97,7 +97,6 @@ Public Class Methods
         Try
             workingFileName = GetWorkingFile()
             OpenApplication()
-            Dim f As Microsoft.Office.Interop.Word.Documents = oApp.Documents
             ' Creates a new document based on the working file rather than opening it. The later
             ' SaveAs writes the result over the working file.
             oApp.Documents.Add(Template:=workingFileName, NewTemplate:=False)
@@ -136,7 +135,6 @@ Public Class Methods
             myboolVisible = boolVisible
 
             OpenApplication()
-            Dim f As Microsoft.Office.Interop.Word.Documents = oApp.Documents
             oApp.Documents.Add(Template:=workingFileName, NewTemplate:=False)
             For Each c In DocumentInformation.Documents(0).AdditionalDownloads
                 If Microsoft.VisualBasic.Right(c.DestinationFileName, 4) = ".dot" Then
@@ -242,11 +240,8 @@ L0:
 
     End Sub
     Private Function sfOpenDatabase(ByVal strDBLocation As String) As Database
-        Dim varDBLocation
         Dim db As Database
-        Dim Workspaces As Workspace
-
-        varDBLocation = System.IO.Path.GetFileName(strDBLocation)
+        Dim defaultWorkspace As Workspace
 
         DBEngine = Nothing
         ' Every call creates a new engine and opens the database in the default workspace. Each
@@ -254,8 +249,8 @@ L0:
         DBEngine = New DBEngineClass
 
         With DBEngine
-            Workspaces = .Workspaces(0)
-            db = Workspaces.OpenDatabase(strDBLocation)
+            defaultWorkspace = .Workspaces(0)
+            db = defaultWorkspace.OpenDatabase(strDBLocation)
         End With
 
         sfOpenDatabase = db
