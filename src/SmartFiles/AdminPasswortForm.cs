@@ -13,7 +13,7 @@ namespace SmartFiles {
         private Button buttonAnmelden;
         private Label labelPasswort;
         private TextBox textBoxPasswort;
-        private PictureBox pictureBox1;
+        private PictureBox pictureBoxPassword;
         private int _gkz;
         #endregion Fields
 
@@ -31,8 +31,8 @@ namespace SmartFiles {
             buttonAnmelden = new Button();
             labelPasswort = new Label();
             textBoxPasswort = new TextBox();
-            pictureBox1 = new PictureBox();
-            ( (ISupportInitialize)( pictureBox1 ) ).BeginInit();
+            pictureBoxPassword = new PictureBox();
+            ( (ISupportInitialize)( pictureBoxPassword ) ).BeginInit();
             SuspendLayout();
             // 
             // labelPasswordFalse
@@ -74,21 +74,21 @@ namespace SmartFiles {
             textBoxPasswort.Size = new Size(154, 20);
             textBoxPasswort.TabIndex = 6;
             // 
-            // pictureBox1
+            // pictureBoxPassword
             // 
-            pictureBox1.Image = Properties.Resources.Password;
-            pictureBox1.Location = new Point(233, 22);
-            pictureBox1.Name = "pictureBox1";
-            pictureBox1.Size = new Size(50, 49);
-            pictureBox1.TabIndex = 10;
-            pictureBox1.TabStop = false;
+            pictureBoxPassword.Image = Properties.Resources.Password;
+            pictureBoxPassword.Location = new Point(233, 22);
+            pictureBoxPassword.Name = "pictureBoxPassword";
+            pictureBoxPassword.Size = new Size(50, 49);
+            pictureBoxPassword.TabIndex = 10;
+            pictureBoxPassword.TabStop = false;
             // 
             // AdminPasswortForm
             // 
             AutoScaleDimensions = new SizeF(6F, 13F);
             AutoScaleMode = AutoScaleMode.Font;
             ClientSize = new Size(292, 105);
-            Controls.Add(pictureBox1);
+            Controls.Add(pictureBoxPassword);
             Controls.Add(labelPasswordFalse);
             Controls.Add(buttonAnmelden);
             Controls.Add(labelPasswort);
@@ -101,7 +101,7 @@ namespace SmartFiles {
             StartPosition = FormStartPosition.CenterScreen;
             Text = "Administratoren Login";
             TopMost = true;
-            ( (ISupportInitialize)( pictureBox1 ) ).EndInit();
+            ( (ISupportInitialize)( pictureBoxPassword ) ).EndInit();
             ResumeLayout( false );
             PerformLayout();
 

@@ -21,7 +21,7 @@ namespace SmartFiles
     public ListView listViewOutlookItems;
     private CheckBox checkBoxDelete;
     public CheckBox checkBoxHinzufügen;
-    private Panel panel1;
+    private Panel panelImage;
 
     public OutlookCalendarForm(double opacity)
     {
@@ -119,7 +119,7 @@ namespace SmartFiles
       }
     }
 
-    private void buttonOk_Click(object sender, EventArgs e)
+    private void buttonAusführen_Click(object sender, EventArgs e)
     {
       this.Close();
     }
@@ -157,8 +157,8 @@ namespace SmartFiles
       this.listViewOutlookItems = new ListView();
       this.checkBoxHinzufügen = new CheckBox();
       this.checkBoxDelete = new CheckBox();
-      this.panel1 = new Panel();
-      this.panel1.SuspendLayout();
+      this.panelImage = new Panel();
+      this.panelImage.SuspendLayout();
       this.SuspendLayout();
       this.buttonAusführen.Location = new Point(164, 233);
       this.buttonAusführen.Name = "buttonAusführen";
@@ -166,7 +166,7 @@ namespace SmartFiles
       this.buttonAusführen.TabIndex = 1;
       this.buttonAusführen.Text = "Durchführen";
       this.buttonAusführen.UseVisualStyleBackColor = true;
-      this.buttonAusführen.Click += new EventHandler(this.buttonOk_Click);
+      this.buttonAusführen.Click += new EventHandler(this.buttonAusführen_Click);
       this.listViewOutlookItems.BackColor = SystemColors.Menu;
       this.listViewOutlookItems.BackgroundImage = (Image) componentResourceManager.GetObject("listViewOutlookItems.BackgroundImage");
       this.listViewOutlookItems.Enabled = false;
@@ -211,26 +211,26 @@ namespace SmartFiles
       this.checkBoxDelete.Text = "Ausgewählte Termingruppen löschen";
       this.checkBoxDelete.UseVisualStyleBackColor = false;
       this.checkBoxDelete.CheckedChanged += new EventHandler(this.checkBoxDelete_CheckedChanged);
-      this.panel1.BackColor = Color.Transparent;
-      this.panel1.BackgroundImage = (Image) Properties.Resources.right_both;
-      this.panel1.Controls.Add((Control) this.checkBoxHinzufügen);
-      this.panel1.Controls.Add((Control) this.checkBoxDelete);
-      this.panel1.Controls.Add((Control) this.buttonAusführen);
-      this.panel1.Controls.Add((Control) this.listViewOutlookItems);
-      this.panel1.Location = new Point(0, 0);
-      this.panel1.Name = "panel1";
-      this.panel1.Size = new Size(430, 272);
-      this.panel1.TabIndex = 7;
-      this.panel1.MouseDown += new MouseEventHandler(this.panelImage_MouseDown);
-      this.panel1.MouseMove += new MouseEventHandler(this.panelImage_MouseMove);
-      this.panel1.MouseUp += new MouseEventHandler(this.panelImage_MouseUp);
+      this.panelImage.BackColor = Color.Transparent;
+      this.panelImage.BackgroundImage = Properties.Resources.right_both;
+      this.panelImage.Controls.Add(this.checkBoxHinzufügen);
+      this.panelImage.Controls.Add(this.checkBoxDelete);
+      this.panelImage.Controls.Add(this.buttonAusführen);
+      this.panelImage.Controls.Add(this.listViewOutlookItems);
+      this.panelImage.Location = new Point(0, 0);
+      this.panelImage.Name = "panelImage";
+      this.panelImage.Size = new Size(430, 272);
+      this.panelImage.TabIndex = 7;
+      this.panelImage.MouseDown += new MouseEventHandler(this.panelImage_MouseDown);
+      this.panelImage.MouseMove += new MouseEventHandler(this.panelImage_MouseMove);
+      this.panelImage.MouseUp += new MouseEventHandler(this.panelImage_MouseUp);
       this.AutoScaleDimensions = new SizeF(6f, 13f);
       this.AutoScaleMode = AutoScaleMode.Font;
       this.AutoValidate = AutoValidate.EnablePreventFocusChange;
       this.BackColor = Color.Maroon;
       this.BackgroundImageLayout = ImageLayout.Stretch;
       this.ClientSize = new Size(433, 276);
-      this.Controls.Add((Control) this.panel1);
+      this.Controls.Add(this.panelImage);
       this.DoubleBuffered = true;
       this.FormBorderStyle = FormBorderStyle.None;
       this.Icon = (Icon) componentResourceManager.GetObject("$this.Icon");
@@ -239,8 +239,8 @@ namespace SmartFiles
       this.StartPosition = FormStartPosition.CenterScreen;
       this.TopMost = true;
       this.TransparencyKey = Color.Maroon;
-      this.panel1.ResumeLayout(false);
-      this.panel1.PerformLayout();
+      this.panelImage.ResumeLayout(false);
+      this.panelImage.PerformLayout();
       this.ResumeLayout(false);
     }
   }

@@ -47,7 +47,7 @@ namespace SmartFiles
       _fileList = new List<SmartFilesCommon.File>();
       _fileList.AddRange(fileList);
 
-      this.labelDescrition.Text = description;
+      this.labelDescription.Text = description;
       _fileDescription = description;
 
       _listLicenseKeys = new List<LicenseKey>();
@@ -186,7 +186,7 @@ namespace SmartFiles
       // Open off, Save as CSV on, form description shown.
       this.buttonOpen.Enabled = false;
       this.buttonSaveAsCsv.Enabled = true;
-      this.labelDescrition.Text = _fileDescription;
+      this.labelDescription.Text = _fileDescription;
 
       if (this.listViewFiles.SelectedItems.Count > 0)
       {
@@ -195,7 +195,7 @@ namespace SmartFiles
         if (string.Compare(this.listViewFiles.SelectedItems[0].Tag.ToString(), "NOLICENSE") != 0)
         {
           _selectedFile = (SmartFilesCommon.File)this.listViewFiles.SelectedItems[0].Tag;
-          this.labelDescrition.Text = _selectedFile.Description;
+          this.labelDescription.Text = _selectedFile.Description;
 
           this.buttonOpen.Enabled = true;
           // Save as CSV is offered only while no licensed template is selected.
@@ -203,7 +203,7 @@ namespace SmartFiles
         }
         else
         {
-          this.labelDescrition.Text = "Für diese Verarbeitung benötigen sie einen Lizenzschlüssel!";
+          this.labelDescription.Text = "Für diese Verarbeitung benötigen sie einen Lizenzschlüssel!";
         }
       }
 

@@ -29,7 +29,7 @@ namespace SmartFiles.Tests
 					{
 						case "OpacityForm":
 							Ui.Find<TrackBar>(form, "trackBarOpacity").Value = 60;
-							Ui.Click(form, "button1");
+							Ui.Click(form, "buttonApply");
 							step = 2;
 							return true;
 						case "AdminPasswortForm":
@@ -110,7 +110,7 @@ namespace SmartFiles.Tests
 					if (form.Name != "SelectFileForm")
 						return form.Name == "SplashScreenFinishAnimation";
 					ListView list = Ui.Find<ListView>(form, "listViewFiles");
-					Label description = Ui.Find<Label>(form, "labelDescrition");
+					Label description = Ui.Find<Label>(form, "labelDescription");
 					Button open = Ui.Find<Button>(form, "buttonOpen");
 					if (step == 0)
 					{

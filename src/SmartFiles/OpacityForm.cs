@@ -7,11 +7,11 @@ namespace SmartFiles
 {
   public class OpacityForm : Form
   {
-    private IContainer components = (IContainer) null;
+    private IContainer components = null;
     private TrackBar trackBarOpacity;
-    private Button button1;
+    private Button buttonApply;
     private Panel panelImage;
-    private Label label1;
+    private Label labelHint;
     private Point _mouseOffset;
     private bool _isMouseDown;
 
@@ -28,9 +28,9 @@ namespace SmartFiles
     {
       ComponentResourceManager componentResourceManager = new ComponentResourceManager(typeof (OpacityForm));
       this.trackBarOpacity = new TrackBar();
-      this.button1 = new Button();
+      this.buttonApply = new Button();
       this.panelImage = new Panel();
-      this.label1 = new Label();
+      this.labelHint = new Label();
       this.trackBarOpacity.BeginInit();
       this.panelImage.SuspendLayout();
       this.SuspendLayout();
@@ -45,19 +45,19 @@ namespace SmartFiles
       this.trackBarOpacity.TickStyle = TickStyle.TopLeft;
       this.trackBarOpacity.Value = 100;
       this.trackBarOpacity.ValueChanged += new EventHandler(this.trackBarOpacity_ValueChanged);
-      this.button1.Location = new Point(124, 110);
-      this.button1.Name = "button1";
-      this.button1.Size = new Size(126, 23);
-      this.button1.TabIndex = 1;
-      this.button1.Text = "Anwenden";
-      this.button1.UseVisualStyleBackColor = true;
-      this.button1.Click += new EventHandler(this.button1_Click);
+      this.buttonApply.Location = new Point(124, 110);
+      this.buttonApply.Name = "buttonApply";
+      this.buttonApply.Size = new Size(126, 23);
+      this.buttonApply.TabIndex = 1;
+      this.buttonApply.Text = "Anwenden";
+      this.buttonApply.UseVisualStyleBackColor = true;
+      this.buttonApply.Click += new EventHandler(this.button1_Click);
       this.panelImage.BackColor = Color.Transparent;
-      this.panelImage.BackgroundImage = (Image) Properties.Resources.TransparencyFormBackground;
+      this.panelImage.BackgroundImage = Properties.Resources.TransparencyFormBackground;
       this.panelImage.BackgroundImageLayout = ImageLayout.None;
-      this.panelImage.Controls.Add((Control) this.trackBarOpacity);
-      this.panelImage.Controls.Add((Control) this.label1);
-      this.panelImage.Controls.Add((Control) this.button1);
+      this.panelImage.Controls.Add(this.trackBarOpacity);
+      this.panelImage.Controls.Add(this.labelHint);
+      this.panelImage.Controls.Add(this.buttonApply);
       this.panelImage.Dock = DockStyle.Fill;
       this.panelImage.Location = new Point(0, 0);
       this.panelImage.Name = "panelImage";
@@ -66,18 +66,18 @@ namespace SmartFiles
       this.panelImage.MouseDown += new MouseEventHandler(this.panelImage_MouseDown);
       this.panelImage.MouseMove += new MouseEventHandler(this.panelImage_MouseMove);
       this.panelImage.MouseUp += new MouseEventHandler(this.panelImage_MouseUp);
-      this.label1.AutoSize = true;
-      this.label1.Location = new Point(29, 32);
-      this.label1.Name = "label1";
-      this.label1.Size = new Size(309, 13);
-      this.label1.TabIndex = 2;
-      this.label1.Text = "Bewegen sie den Schieberegler um die Transparenz zu ändern! ";
+      this.labelHint.AutoSize = true;
+      this.labelHint.Location = new Point(29, 32);
+      this.labelHint.Name = "labelHint";
+      this.labelHint.Size = new Size(309, 13);
+      this.labelHint.TabIndex = 2;
+      this.labelHint.Text = "Bewegen sie den Schieberegler um die Transparenz zu ändern! ";
       this.AutoScaleDimensions = new SizeF(6f, 13f);
       this.AutoScaleMode = AutoScaleMode.Font;
       this.BackColor = Color.Maroon;
       this.BackgroundImageLayout = ImageLayout.Stretch;
       this.ClientSize = new Size(367, 167);
-      this.Controls.Add((Control) this.panelImage);
+      this.Controls.Add(this.panelImage);
       this.DoubleBuffered = true;
       this.FormBorderStyle = FormBorderStyle.None;
       this.Icon = (Icon) componentResourceManager.GetObject("$this.Icon");
@@ -156,8 +156,7 @@ namespace SmartFiles
 
     private void trackBarOpacity_ValueChanged(object sender, EventArgs e)
     {
-      double num = (double) this.trackBarOpacity.Value;
-      this.Opacity = num / 100.0;
+      this.Opacity = this.trackBarOpacity.Value / 100.0;
     }
 
     private void button1_Click(object sender, EventArgs e)
