@@ -63,7 +63,7 @@ namespace SmartFiles
 			HttpFileDownloader fileDownloader;
 			fileDownloader = new HttpFileDownloader();
 			bool anyDownload = false;
-			Exception exToCheck = new Exception();
+			Exception lastException = new Exception();
 			foreach (DocumentConfigurationUri configUri in configuration.ListDocumentConfigurationUris)
 			{
 				try
@@ -78,12 +78,12 @@ namespace SmartFiles
 				}
 				catch(Exception ex)
 				{
-					exToCheck = ex;
+					lastException = ex;
 				}						
 			}
 			if (!anyDownload)
 			{
-				throw new SolrivexCommonException("Die Konfigurationsdatei konnte von keinem der konfigurierten Server heruntergeladen werden!", exToCheck);
+				throw new SolrivexCommonException("Die Konfigurationsdatei konnte von keinem der konfigurierten Server heruntergeladen werden!", lastException);
 			}	
 			
 			//Checking and validating configuration file
@@ -169,25 +169,25 @@ namespace SmartFiles
 
                 if (showDialog)
                 {
-                    SelectFileForm selectfileForm = new SelectFileForm(documentInformation.Documents, documentInformation.InputFile.FileName, documentInformation.InputFile.Description, settings.Opacity, settings.ListLicenseKeys, settings.GKZ.ToString());
+                    SelectFileForm selectFileForm = new SelectFileForm(documentInformation.Documents, documentInformation.InputFile.FileName, documentInformation.InputFile.Description, settings.Opacity, settings.ListLicenseKeys, settings.GKZ.ToString());
 
                     progressScreen.SetWindowState(FormWindowState.Minimized);
                     DialogResult dialogResult = DialogResult.None;
                     while (DialogResult.Ignore != dialogResult && DialogResult.Retry != dialogResult)
                     {
-                        dialogResult = selectfileForm.ShowDialog();
+                        dialogResult = selectFileForm.ShowDialog();
                     }
 
-                    fileSelection = selectfileForm.SelectedFile;
+                    fileSelection = selectFileForm.SelectedFile;
 
                     if (dialogResult == DialogResult.Retry)
                     {
-                        System.IO.File.Copy(inputFileName, selectfileForm.SaveFileName, true);
-                        selectfileForm.Dispose();
+                        System.IO.File.Copy(inputFileName, selectFileForm.SaveFileName, true);
+                        selectFileForm.Dispose();
                         return new DocumentInformation(new InputFile("%#keineVerarbeitung#%", ""), new List<File>());
                     }
 
-                    selectfileForm.Dispose();
+                    selectFileForm.Dispose();
                     progressScreen.SetWindowState(FormWindowState.Normal);
                 }
             }
@@ -252,12 +252,12 @@ namespace SmartFiles
 		private void GetFile(File file, SmartFilesSettings settings)
 		{
 			string errMessage = "";
-            string dPath = file.DestinationFilePath.Replace("%#APPDIR#%", Application.StartupPath);
-			string dFileName = Path.Combine(dPath.Replace("%#ROOTDRIVE#%", settings.RootDrive), file.DestinationFileName);
+            string destinationPath = file.DestinationFilePath.Replace("%#APPDIR#%", Application.StartupPath);
+			string destinationFile = Path.Combine(destinationPath.Replace("%#ROOTDRIVE#%", settings.RootDrive), file.DestinationFileName);
 
-			if (CheckValue.CheckIfValueFilled(dFileName))
+			if (CheckValue.CheckIfValueFilled(destinationFile))
 			{
-                Directory.CreateDirectoryIfNotExists(Path.GetDirectoryName(dFileName));
+                Directory.CreateDirectoryIfNotExists(Path.GetDirectoryName(destinationFile));
                 if (file.SourceFilePath.StartsWith("%#CONFIGFOLDER#%"))
 				{
 					//File from configfile directory  
@@ -266,7 +266,7 @@ namespace SmartFiles
                         file.SourceFilePath = this.GetSourceFilePath(file.SourceFilePath);
                         HttpFileDownloader fileDownloader;
                         fileDownloader = new HttpFileDownloader();
-                        fileDownloader.Download(new System.Uri(file.SourceFilePath), dFileName, false);
+                        fileDownloader.Download(new System.Uri(file.SourceFilePath), destinationFile, false);
                     }
                     catch (SolrivexCommonException exception)
                     {
@@ -281,7 +281,7 @@ namespace SmartFiles
 					{
 						HttpFileDownloader fileDownloader;
 						fileDownloader = new HttpFileDownloader();
-						fileDownloader.Download(new System.Uri(file.SourceFilePath), dFileName, false);
+						fileDownloader.Download(new System.Uri(file.SourceFilePath), destinationFile, false);
 					}
 					catch (SolrivexCommonException exception)
 					{
@@ -296,13 +296,13 @@ namespace SmartFiles
                         errMessage = string.Format("Die Datei '{0}' konnte nicht gefunden werden!", file.SourceFileName);
 						throw new SolrivexCommonException(errMessage);
 					}
-                    System.IO.File.Copy(file.SourceFileName, dFileName, true);
+                    System.IO.File.Copy(file.SourceFileName, destinationFile, true);
 				}
 			}
 		}
 		#endregion
 		#region GetSourceFilePath
-		private string GetSourceFilePath(string _xmlSourcePath)
+		private string GetSourceFilePath(string xmlSourcePath)
         {
             System.Uri configUri = new System.Uri(_succeedConfigDownloadUri);
             string path = configUri.Scheme + "://" + configUri.Authority;
@@ -311,8 +311,7 @@ namespace SmartFiles
             {
                 path += configUri.Segments[seg].ToString();
             }
-            string sourcePath = _xmlSourcePath.Replace("%#CONFIGFOLDER#%/", path);
-            return sourcePath;
+            return xmlSourcePath.Replace("%#CONFIGFOLDER#%/", path);
         }
         #endregion
 

@@ -29,7 +29,7 @@ namespace SmartFiles
         private static string inputFileName = "";
         private static bool showDialog = false;
 
-        private Thread th;
+        private Thread progressThread;
         #endregion
 
         #region Klassenfunktionen
@@ -53,9 +53,9 @@ namespace SmartFiles
                 SmartFilesConfiguration config = LoadConfiguration();
                 SmartFilesSettings settings = new SmartFilesSettings();
 
-                bool createdCodeGroup = false;
+                bool processed = false;
 
-                bool success = true;
+                bool reportMissingDocument = true;
 
                 if (args.Length >= 1)
                 {
@@ -79,7 +79,7 @@ namespace SmartFiles
                             ShowGKZForm(config);
                             // This suppresses the "no document" message when the only argument was
                             // the first-run switch.
-                            success = false;
+                            reportMissingDocument = false;
                         }
                         else
                         {
@@ -117,7 +117,7 @@ namespace SmartFiles
                         ProgressScreen progressForm = new ProgressScreen(20, args, inputFileInfo.Extension, settings.Opacity);
 
                         //run program
-                        Program sfMain = new Program();
+                        Program program = new Program();
 
                         if (showDialog)
                         {
@@ -133,8 +133,8 @@ namespace SmartFiles
                                 // The progress dialog runs modally on its own thread so that this
                                 // thread can keep downloading and processing while it reports
                                 // progress.
-                                sfMain.th = new Thread(new ParameterizedThreadStart(showProgressDialog));
-                                sfMain.th.Start(progressForm);
+                                program.progressThread = new Thread(new ParameterizedThreadStart(showProgressDialog));
+                                program.progressThread.Start(progressForm);
 
                                 progressForm.UpdateProgressBar(new UpdateEvent("Konfiguration wird heruntergeladen..."));
 
@@ -145,17 +145,17 @@ namespace SmartFiles
                                     // The progress window is minimized so the error box is not
                                     // hidden behind it.
                                     progressForm.SetWindowState(FormWindowState.Minimized);
-                                    string _message = "Verarbeitung kann nicht durchgeführt werden!\nFür diese Dokument ist keine Verarbeitung konfiguriert!";
-                                    MessageBox.Show(progressForm, _message, "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error);
-                                    logger.LogException(null, _message, new SolrivexCommonException());
+                                    string message = "Verarbeitung kann nicht durchgeführt werden!\nFür diese Dokument ist keine Verarbeitung konfiguriert!";
+                                    MessageBox.Show(progressForm, message, "Fehler", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                                    logger.LogException(null, message, new SolrivexCommonException());
 
                                 }
                                 else if (workingDocInfos.InputFile.FileName != "%#keineVerarbeitung#%")
                                 {
                                     Execute.DoWork(workingDocInfos, progressForm, settings);
-                                    // Despite its name, this flag records a completed DoWork call
-                                    // and is the only thing that enables the finish animation.
-                                    createdCodeGroup = true;
+                                    // This flag records a completed DoWork call and is the only
+                                    // thing that enables the finish animation.
+                                    processed = true;
                                 }
                                 //else waren keine Verarbeitungen für diese Datei konfiguriert
                             }
@@ -187,9 +187,9 @@ namespace SmartFiles
                             // alone saves the settings.
                             progressForm.SetVisible(false);
 
-                            if (createdCodeGroup)
+                            if (processed)
                             {
-                                sfMain.ShowFinishAnimation();
+                                program.ShowFinishAnimation();
                             }
                         }
                     }
@@ -199,28 +199,28 @@ namespace SmartFiles
                         settingsForm.ShowDialog();
                     }
                 }
-                else if (success)
+                else if (reportMissingDocument)
                 {
-                    string _message = "Es wurde kein Dokument (Argument) angegeben!";
-                    MessageBox.Show(_message, "SmartFiles", MessageBoxButtons.OK, MessageBoxIcon.Error);
-                    logger.LogException(null, _message, null);
+                    string message = "Es wurde kein Dokument (Argument) angegeben!";
+                    MessageBox.Show(message, "SmartFiles", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    logger.LogException(null, message, null);
                 }
                 logger.Dispose();
             }
-            catch (Exception _ex)
+            catch (Exception ex)
             {
-                ExceptionForm.Show(_ex, "SmartFiles");
+                ExceptionForm.Show(ex, "SmartFiles");
             }
         }
 
         /// <summary>
         /// Prüft, ob in den Einstellungen eine fünfstellige GKZ hinterlegt ist.
         /// </summary>
-        private static bool CheckIfGKZisFilled(SmartFilesSettings _settings)
+        private static bool CheckIfGKZisFilled(SmartFilesSettings settings)
         {
             // A value passes only if it is positive and prints as exactly five characters. For
             // example, 12345 passes, while 1234 and 123456 fail.
-            if (_settings.GKZ > 0 && _settings.GKZ.ToString().Length == 5)
+            if (settings.GKZ > 0 && settings.GKZ.ToString().Length == 5)
             {
                 return true;
             }

@@ -32,7 +32,6 @@ namespace SmartFilesCommon
         public DocumentInformation(InputFile inputFile, List<File> documents)
         {
             this._inputFile = inputFile;
-            this._documents = new List<File>();
             this._documents = documents;
         }
         #endregion

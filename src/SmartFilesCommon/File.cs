@@ -46,7 +46,7 @@ namespace SmartFilesCommon
         public File(string fileName, string fileSourcePath)
         {
             this._additionalDownloads = new List<File>();
-            this.meFillFile(fileName, fileSourcePath, "", new MethodDef(), "", this._additionalDownloads);
+            this.FillFile(fileName, fileSourcePath, "", new MethodDef(), "", this._additionalDownloads);
         }
 
         /// <summary>
@@ -55,7 +55,7 @@ namespace SmartFilesCommon
         public File(string fileName, string fileSourcePath, string fileDestinationPath)
         {
             this._additionalDownloads = new List<File>();
-            this.meFillFile(fileName, fileSourcePath, fileDestinationPath, new MethodDef(), "", this._additionalDownloads);
+            this.FillFile(fileName, fileSourcePath, fileDestinationPath, new MethodDef(), "", this._additionalDownloads);
         }
 
         /// <summary>
@@ -64,7 +64,7 @@ namespace SmartFilesCommon
         public File(string fileName, string fileSourcePath, string fileDestinationPath, MethodDef method)
         {
             this._additionalDownloads = new List<File>();
-            this.meFillFile(fileName, fileSourcePath, fileDestinationPath, method, "", this._additionalDownloads);
+            this.FillFile(fileName, fileSourcePath, fileDestinationPath, method, "", this._additionalDownloads);
         }
 
         /// <summary>
@@ -73,7 +73,7 @@ namespace SmartFilesCommon
         public File(string fileName, string fileSourcePath, string fileDestinationPath, MethodDef method, string executeMacro, List<File> additionalDownloads)
         {
             this._additionalDownloads = new List<File>();
-            this.meFillFile(fileName, fileSourcePath, fileDestinationPath, method, executeMacro, additionalDownloads);
+            this.FillFile(fileName, fileSourcePath, fileDestinationPath, method, executeMacro, additionalDownloads);
         }
         #endregion
 
@@ -212,7 +212,7 @@ namespace SmartFilesCommon
         /// <summary>
         /// MethodDef FileMethod
         /// </summary>
-        private void meFillFile(string fileName, string fileSourcePath, string fileDestinationPath,
+        private void FillFile(string fileName, string fileSourcePath, string fileDestinationPath,
             MethodDef method, string executeMacro, List<File> additionalDownloads)
         {
             this._fileName = fileName;

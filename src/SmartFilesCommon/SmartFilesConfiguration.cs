@@ -8,7 +8,7 @@ using System.Xml.Serialization;
 namespace SmartFilesCommon
 {
     /// <summary>
-    /// Singelton class - SmartFilesConfiguration
+    /// Singleton class - SmartFilesConfiguration
     /// </summary>
     public class SmartFilesConfiguration : ICloneable
     {
