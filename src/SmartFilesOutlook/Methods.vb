@@ -100,16 +100,12 @@ Public Class Methods
         ' It may not even be running.
         Me.OpenApplication()
 
-        newOutlookEntry = New OutlookEntry
-
         ' Get a handle to a Calendar folder.
         oApp.Session.Logon()
         myCalendar = oApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
 
         ' Get the Items collection of the Calendar folder.
         itemsCalendar = myCalendar.Items
-
-        oAppointment = oApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
 
         For Each item In itemsCalendar
             oAppointment = TryCast(item, Outlook.AppointmentItem)
@@ -237,8 +233,6 @@ Public Class Methods
 
         ' Get the Items collection of the Calendar folder.
         itemsCalendar = myCalendar.Items
-
-        oAppointment = oApp.CreateItem(Outlook.OlItemType.olAppointmentItem)
 
         ' Backwards, since a deleted item shifts the ones after it.
         For i As Integer = itemsCalendar.Count To 1 Step -1
