@@ -51,7 +51,7 @@ namespace SmartFiles
       this.buttonApply.TabIndex = 1;
       this.buttonApply.Text = "Anwenden";
       this.buttonApply.UseVisualStyleBackColor = true;
-      this.buttonApply.Click += new EventHandler(this.button1_Click);
+      this.buttonApply.Click += new EventHandler(this.buttonApply_Click);
       this.panelImage.BackColor = Color.Transparent;
       this.panelImage.BackgroundImage = Properties.Resources.TransparencyFormBackground;
       this.panelImage.BackgroundImageLayout = ImageLayout.None;
@@ -159,7 +159,7 @@ namespace SmartFiles
       this.Opacity = this.trackBarOpacity.Value / 100.0;
     }
 
-    private void button1_Click(object sender, EventArgs e)
+    private void buttonApply_Click(object sender, EventArgs e)
     {
       this.DialogResult = DialogResult.OK;
     }
